@@ -87,6 +87,15 @@ Public Class cLightReader
             Return m_sReaderCredential
         End Get
     End Property
+    Private m_sDatabaseFilePath As String = ""
+    ''' <summary>
+    ''' The database file the reader was created with (":memory:" for an in-memory database).
+    ''' </summary>
+    ReadOnly Property DatabaseFilePath As String
+        Get
+            Return m_sDatabaseFilePath
+        End Get
+    End Property
     Private ReadOnly Property Versions As String
         Get
             Return GetAllVersions()
@@ -185,6 +194,7 @@ Public Class cLightReader
         sendActivityArgs = args
         Dim sErr As String = ""
 
+        m_sDatabaseFilePath = sDBFile
         m_readerDBConnection = New SQLite.SQLiteConnection("Data Source=" + sDBFile + ";Compress=False;Synchronous=FULL;Version=3;")
         m_readerDBConnection.Open()
         CreateDatabaseTables(m_readerDBConnection, sErr)
@@ -551,7 +561,7 @@ Public Class cLightReader
 
     Function GetRandomBytes(ByVal count As Integer) As Byte()
         Dim bytes(0 To count - 1) As Byte
-        Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
+        Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
             rng.GetBytes(bytes)
         End Using
         Return bytes
@@ -564,7 +574,7 @@ Public Class cLightReader
 
         Dim range As Long = CLng(maxValue) - CLng(minValue)
 
-        Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
+        Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
             Dim buffer(0 To 3) As Byte
             Dim result As Integer
             Do
@@ -587,7 +597,7 @@ Public Class cLightReader
         Dim numChars As Integer = charArray.Length
         Dim sb As New StringBuilder(length)
 
-        Using rng As New Security.Cryptography.RNGCryptoServiceProvider()
+        Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
             Dim buffer(0) As Byte
 
             For i As Integer = 0 To length - 1
@@ -1132,6 +1142,81 @@ Public Class cLightReader
         Catch ex As Exception
         End Try
         Return iRet
+    End Function
+
+
+    ''' <summary>
+    ''' The names of the tables in the reader's database.
+    ''' </summary>
+    Public Function GetTableNames() As List(Of String)
+        Dim lstRet As New List(Of String)
+        Dim dt As DataTable = GetTableData("sqlite_master")
+        If dt Is Nothing Then Return lstRet
+        For Each row As DataRow In dt.Rows
+            Dim sName As String = row("name").ToString()
+            If row("type").ToString() = "table" AndAlso Not sName.StartsWith("sqlite_") Then lstRet.Add(sName)
+        Next
+        lstRet.Sort(StringComparer.OrdinalIgnoreCase)
+        Return lstRet
+    End Function
+
+    ''' <summary>
+    ''' The id values of a table; an empty set when the table or its id column is missing.
+    ''' </summary>
+    Public Function GetTableIDSet(ByVal sTableName As String) As HashSet(Of Long)
+        Dim hsRet As New HashSet(Of Long)
+        Dim dt As DataTable = GetTableData(sTableName)
+        If dt Is Nothing OrElse Not dt.Columns.Contains("id") Then Return hsRet
+        For Each row As DataRow In dt.Rows
+            If row("id") IsNot DBNull.Value Then hsRet.Add(CLng(row("id")))
+        Next
+        Return hsRet
+    End Function
+
+    ''' <summary>
+    ''' The rows of a table; Nothing when the table is missing.
+    ''' </summary>
+    Public Function GetTableData(ByVal sTableName As String) As DataTable
+        Try
+            Dim dt As New DataTable
+            Using da As New SQLite.SQLiteDataAdapter("SELECT * FROM [" & sTableName.Replace("]", "]]") & "]", m_readerDBConnection)
+                da.Fill(dt)
+            End Using
+            Return dt
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' MD5 hex of a table's rows in a stable order; "EMPTY" for a table with no rows, "" when it is missing.
+    ''' </summary>
+    Public Function GetTableChecksum(ByVal sTableName As String) As String
+        Dim dt As DataTable = GetTableData(sTableName)
+        If dt Is Nothing Then Return ""
+        If dt.Rows.Count = 0 Then Return "EMPTY"
+        Dim lstRows As New List(Of String)
+        For Each row As DataRow In dt.Rows
+            lstRows.Add(String.Join("|", row.ItemArray.Select(Function(v) If(v Is DBNull.Value, "\N", v.ToString()))))
+        Next
+        lstRows.Sort(StringComparer.Ordinal)
+        Return GetMD5Hex(String.Join(vbLf, lstRows))
+    End Function
+
+    ''' <summary>
+    ''' One checksum over all of the reader's tables.
+    ''' </summary>
+    Public Function GetDatabaseChecksum() As String
+        Dim sb As New StringBuilder()
+        For Each sTable As String In GetTableNames()
+            sb.Append(sTable & "=" & GetTableChecksum(sTable) & "|")
+        Next
+        Return GetMD5Hex(sb.ToString())
+    End Function
+
+    Private Function GetMD5Hex(ByVal sText As String) As String
+        Dim baHash As Byte() = cMD5Crypt.RunMd5HashAsByteArray(Encoding.UTF8.GetBytes(sText))
+        Return BitConverter.ToString(baHash).Replace("-", "").ToLower()
     End Function
 
 #End Region

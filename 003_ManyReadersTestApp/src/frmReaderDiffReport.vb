@@ -7,6 +7,8 @@ Public Class frmReaderDiffReport
 
     Private ReadOnly _readers As List(Of cLightReader)
 
+    Private Delegate Sub Callback()
+
     ''' <summary>
     ''' The limit applies to each table/reader pair, not to the whole report.
     ''' </summary>
