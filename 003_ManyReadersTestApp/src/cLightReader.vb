@@ -24,6 +24,11 @@ Public Class cLightReader
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                'A removed reader stops talking to the server.
+                StopReaderStream()
+                StopPeriodicSync()
+                StopPeriodicActivities()
+                If m_tmrReaderSetup IsNot Nothing Then m_tmrReaderSetup.Dispose()
                 If Me.m_readerDBConnection IsNot Nothing Then
                     Me.m_readerDBConnection.Close()
                 End If
@@ -241,6 +246,8 @@ Public Class cLightReader
             AddHandler objReaderStream.ReaderStreamConnected, AddressOf HandleReaderStreamConnected
             RemoveHandler objReaderStream.ReaderStreamDisconnected, AddressOf HandleReaderStreamDisconnected
             AddHandler objReaderStream.ReaderStreamDisconnected, AddressOf HandleReaderStreamDisconnected
+            RemoveHandler objReaderStream.InvalidCredential, AddressOf HandleInvalidCredential
+            AddHandler objReaderStream.InvalidCredential, AddressOf HandleInvalidCredential
             objReaderStream.StartReaderStream()
         End If
 
@@ -328,6 +335,13 @@ Public Class cLightReader
 
     End Sub
 
+    'The server no longer knows the reader's credential or guid: forget the credential and set the reader up again.
+    Private Sub HandleInvalidCredential()
+        m_sReaderCredential = ""
+        StartReaderSetupTimer()
+
+        RaiseEvent InvalidCredential(Me)
+    End Sub
     Private Sub HandleReaderStreamDisconnected()
         RaiseEvent ReaderStreamDisconnected(Me)
         m_bReaderStreamStatus = False
@@ -1300,10 +1314,7 @@ Public Class cLightReader
                 Do While (bytesReadCount > 0)
                     If totalDownloadedByte < 100 Then
                         If InStr(System.Text.Encoding.ASCII.GetString(buffer, 0, bytesReadCount), "invalid credential") > 0 Then
-                            m_sReaderCredential = ""
-                            StartReaderSetupTimer()
-
-                            RaiseEvent InvalidCredential(Me)
+                            HandleInvalidCredential()
                             Exit Do
                         End If
                     End If
