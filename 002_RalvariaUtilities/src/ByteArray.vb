@@ -124,7 +124,7 @@ Public Class ByteArray
                 If oEndian = ENDIAN.BIG Then
                     IntValue += Buf(i) * (256 ^ (SizeBuf - 1 - i))
                 Else
-                    IntValue += Buf(SizeBuf - 1 - i) * (256 ^ i)
+                    IntValue += Buf(i) * (256 ^ i)
                 End If
 
             Next
