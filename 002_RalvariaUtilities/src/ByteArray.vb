@@ -27,8 +27,7 @@ Public Class ByteArray
         Else
             SizeBuf = iUBound
         End If
-        ' ReDim takes an upper bound, so Buf gets SizeBuf + 1 bytes.
-        ReDim Buf(SizeBuf)
+        ReDim Buf(SizeBuf - 1)
 
         Fill(ba, iStart, SizeBuf, oEndian)
 
