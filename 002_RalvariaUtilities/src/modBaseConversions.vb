@@ -238,7 +238,7 @@ Public Module modBaseConversions
             Dim formatString As String = String.Format("X{0}", numBytes * 2)
             Dim byteString As String
 
-            If data < 0 Then
+            If data < 0 AndAlso numBytes < 4 Then
                 data = data + CInt(Math.Pow(2, numBytes * 8))
             End If
 
@@ -427,12 +427,12 @@ Public Module modBaseConversions
 
             ' initialize object from integer,
             ' specifying total number of bits
-            Dim andCompare As Integer
+            Dim andCompare As Long
 
             If numBits = 0 Then
                 Throw New ApplicationException("Can't initialize bits when number of bits is 0")
             Else
-                If data < 0 Then
+                If data < 0 AndAlso numBits < 32 Then
                     ' convert negative values to positive
                     data = data + Convert.ToInt32(Math.Pow(2, numBits))
                 End If
@@ -444,7 +444,7 @@ Public Module modBaseConversions
                 Dim bitCounter As Integer = 0
 
                 ' initial compare value
-                andCompare = Convert.ToInt32(Math.Pow(2, numBits - 1))
+                andCompare = Convert.ToInt64(Math.Pow(2, numBits - 1))
 
                 ' iterate through each bit of
                 ' and compare value
@@ -549,12 +549,12 @@ Public Module modBaseConversions
         Public Function ToInt() As Integer
 
             ' convert bit object to integer
-            Dim intVal As Integer = Convert.ToInt32(Me.ToUInt)
+            Dim intVal As Int64 = Me.ToUInt
             Dim numBits As Integer = _bitArray.Length
             Dim maxPosInt As Integer = Convert.ToInt32(Math.Pow(2, numBits - 1) - 1)
 
             If intVal > maxPosInt Then
-                intVal = intVal - Convert.ToInt32(Math.Pow(2, numBits))
+                intVal = intVal - Convert.ToInt64(Math.Pow(2, numBits))
             End If
 
             Return intVal
