@@ -1218,7 +1218,7 @@ Public Class cDb
 
     End Function
 
-    Public Function ExecuteScalarQuery(sSQL As String, Optional sConnectionString As String = "", Optional conn As System.Data.Common.DbConnection = Nothing, Optional trans As System.Data.Common.DbTransaction = Nothing, Optional sErr As String = "") As Integer
+    Public Function ExecuteScalarQuery(sSQL As String, Optional sConnectionString As String = "", Optional conn As System.Data.Common.DbConnection = Nothing, Optional trans As System.Data.Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As Integer
 
         If sConnectionString = "" Then
             sConnectionString = m_sConnString
@@ -1258,7 +1258,7 @@ Public Class cDb
 
     End Function
 
-    Public Function ExecuteScalarQuery(sSQL As String, lstParams As List(Of DbParameter), Optional sConnectionString As String = "", Optional conn As System.Data.Common.DbConnection = Nothing, Optional trans As System.Data.Common.DbTransaction = Nothing, Optional sErr As String = "") As Integer
+    Public Function ExecuteScalarQuery(sSQL As String, lstParams As List(Of DbParameter), Optional sConnectionString As String = "", Optional conn As System.Data.Common.DbConnection = Nothing, Optional trans As System.Data.Common.DbTransaction = Nothing, Optional ByRef sErr As String = "") As Integer
 
         If sConnectionString = "" Then
             sConnectionString = m_sConnString
