@@ -2204,7 +2204,7 @@ Public Class cDb
     '''' <param name="conn"></param>
     '''' <param name="trans"></param>
     '''' <param name="sErr"></param>
-    '''' <param name="dicRenameList">a dictionary of old field name as key, new field name as Value.  For rename fields.   for adding fields, not needed</param>
+    '''' <param name="dicRenameList">a dictionary of new field name as key, old field name as Value.  For rename fields.   for adding fields, not needed</param>
     '''' <returns></returns>
     '''' <remarks></remarks>
     Protected Function UpdateOrCreateTable(sTableName As String, sCreateSQL As String, conn As DbConnection, trans As DbTransaction, ByRef sErr As String _
