@@ -67,6 +67,8 @@ Public Class LogEntry
                 Return "Data Manager"
             Case LOG_SOURCE.XPRESS_REPORTS
                 Return "Reports"
+            Case LOG_SOURCE.DATABASE
+                Return "Database"
             Case Else
                 Return "Unknown"
         End Select
