@@ -24,7 +24,7 @@ Public Module modSQLServerHelpers
                 If s.ToLower.StartsWith("database=") Then
                     sDatabaseName = s.Substring(s.IndexOf("=") + 1)
                     bDatabaseNameSpecified = True
-                ElseIf s.ToLower.StartsWith("data source=") Then
+                ElseIf s.ToLower.StartsWith("data source=") OrElse s.ToLower.StartsWith("server=") Then
                     Dim sServer As String = s.Substring(s.IndexOf("=") + 1)
 
                     '//server may be specified with a port
@@ -93,7 +93,7 @@ Public Module modSQLServerHelpers
             '//Convert other variations of a limit statement
             If Regex.IsMatch(sSQL, "limit\s+\d{1,7}\s*$") Then
                 If Not Regex.IsMatch(sSQL, "^select\s+top\s+\d{1,7}") Then '// Only allow 1 top operator in the statement
-                    sSqliteQuery = Regex.Replace(sSqliteQuery, "SELECT\s+(?<AFTERSELECT>.+)\s+LIMIT\s+(?<LIMIT>\d{1,7})\s*$", "SELECT TOP ${LIMIT} ${AFTERSELECT}", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture).Replace(sSqliteQuery, "").Replace(sSqliteQuery, "")
+                    sSqliteQuery = Regex.Replace(sSqliteQuery, "SELECT\s+(?<AFTERSELECT>.+)\s+LIMIT\s+(?<LIMIT>\d{1,7})\s*$", "SELECT TOP ${LIMIT} ${AFTERSELECT}", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
                     sSQL = sSqliteQuery.ToLower
                 End If
             End If
