@@ -17,6 +17,19 @@ Namespace My
             End Get
         End Property
 
+        'Mono's settings provider writes a setting that still holds its default back empty, and on Upgrade writes
+        'every setting empty: so each value is set before it is saved, and there is nothing to upgrade from on Mono.
+        Protected Overrides Sub OnSettingsSaving(sender As Object, e As Global.System.ComponentModel.CancelEventArgs)
+            For Each value As Global.System.Configuration.SettingsPropertyValue In Me.PropertyValues
+                value.PropertyValue = value.PropertyValue
+            Next
+            MyBase.OnSettingsSaving(sender, e)
+        End Sub
+
+        Public Overrides Sub Upgrade()
+            If Global.System.Type.GetType("Mono.Runtime") Is Nothing Then MyBase.Upgrade()
+        End Sub
+
         <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("True")>
