@@ -44,6 +44,53 @@ Public Class ReaderDatabaseTests
         File.Delete(sFile)
     End Sub
 
+    <Fact>
+    Public Sub CompareReportListsTheDifferencesBetweenReaders()
+        Using r1 = NewReader("Alpha", ":memory:"), r2 = NewReader("Beta", ":memory:")
+            Dim sErr As String = ""
+            For Each r In {r1, r2}
+                r.ExecuteNonQuery("INSERT INTO zones (id, name) VALUES (1, 'Gate')", sErr, GetConnection(r), Nothing)
+            Next
+            r1.ExecuteNonQuery("INSERT INTO zones (id, name) VALUES (2, 'Yard')", sErr, GetConnection(r1), Nothing)
+            r2.ExecuteNonQuery("UPDATE zones SET name = 'Door' WHERE id = 1", sErr, GetConnection(r2), Nothing)
+
+            Dim frm As New frmReaderDiffReport(New List(Of cLightReader) From {r1, r2})
+            frm.Show()
+            Dim lblStatus = CType(GetType(frmReaderDiffReport).GetField("lblStatus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), System.Windows.Forms.Label)
+            Assert.True(StandInServer.WaitFor(Function() lblStatus.Text.StartsWith("Report complete"), 30))
+            Assert.Equal("Report complete.  1 ID mismatch(es), 1 data checksum mismatch(es).", lblStatus.Text)
+            Dim sReport As String = CType(GetType(frmReaderDiffReport).GetProperty("rtbReport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), System.Windows.Forms.RichTextBox).Text
+            Assert.Contains("zones *", sReport)
+            Assert.Contains("In [Alpha] but NOT [Beta]: 2", sReport)
+            Assert.Contains("id=1  [CHANGED]", sReport)
+            Assert.Contains("badges                      " & "0".PadLeft(10) & "0".PadLeft(10), sReport)
+            frm.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadDatabaseWritesACopyWhereTheCodeSays()
+        Dim sDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "mr_dl_" & Guid.NewGuid().ToString("N"))).FullName
+        Dim sWasDir As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = sDir
+        Try
+            Using r = NewReader("D", ":memory:")
+                Dim sErr As String = ""
+                r.ExecuteNonQuery("INSERT INTO zones (id, name) VALUES (4, 'Z4')", sErr, GetConnection(r), Nothing)
+                r.DownloadDatabase("Copy of D")
+            End Using
+            ' Under Mono the Windows path c:\ralvaria\<name>.db3 is one file name in the current folder.
+            Dim sCopy As String = Directory.GetFiles(sDir).Single()
+            Assert.EndsWith("ralvaria\Copy of D.db3", sCopy)
+            Using conn As New System.Data.SQLite.SQLiteConnection("Data Source=c:\ralvaria\Copy of D.db3; Version=3;")
+                conn.Open()
+                Assert.Equal(1L, New System.Data.SQLite.SQLiteCommand("SELECT COUNT(*) FROM zones", conn).ExecuteScalar())
+            End Using
+        Finally
+            Environment.CurrentDirectory = sWasDir
+        End Try
+    End Sub
+
     Private Shared Function GetConnection(r As cLightReader) As System.Data.Common.DbConnection
         Return CType(GetType(cLightReader).GetField("m_readerDBConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(r), System.Data.Common.DbConnection)
     End Function
