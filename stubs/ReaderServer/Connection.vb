@@ -21,6 +21,7 @@ Public Module Connection
             Dim req As HttpRequest = HttpRequest.Read(s)
             If req Is Nothing Then Return
             Dim sPath As String = req.PathOnly
+            If bTls Then Log("TLS: " & req.Method & " " & sPath)
 
             If req.Method = "GET" AndAlso sPath = "/reader_stream" Then
                 client.ReceiveTimeout = 0

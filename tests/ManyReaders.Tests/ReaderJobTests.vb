@@ -11,8 +11,8 @@ Public Class ReaderJobTests
         Public ReadOnly Events As New ConcurrentQueue(Of String)
 
         Public Sub New(srv As StandInServer, sName As String, Optional sPassword As String = "admin", Optional iID As Integer = -1,
-                       Optional sCredential As String = "", Optional args As cLightReader.ActivitySendArguments = Nothing)
-            Reader = New cLightReader("127.0.0.1", srv.HttpPort, 1, srv.WebsocketPort, False, sName, DeviceManagement.GenerateHash(sName),
+                       Optional sCredential As String = "", Optional args As cLightReader.ActivitySendArguments = Nothing, Optional bUseSSL As Boolean = False)
+            Reader = New cLightReader("127.0.0.1", srv.HttpPort, srv.HttpsPort, srv.WebsocketPort, bUseSSL, sName, DeviceManagement.GenerateHash(sName),
                                       "admin", sPassword, iID, sCredential, 0, 0, ":memory:", If(args, New cLightReader.ActivitySendArguments()), False, Path.GetTempPath())
             AddHandler Reader.ReaderSetupRun, Sub(s, bRet, sMsg) Events.Enqueue("setup " & bRet)
             AddHandler Reader.ReaderStreamConnected, Sub(s) Events.Enqueue("stream on")
@@ -57,6 +57,23 @@ Public Class ReaderJobTests
             Assert.True(r.Saw("stream on"))
             Assert.True(r.Saw("sync True"))
             Assert.True(srv.CountLines("Connected: raw TCP stream of reader " & r.Reader.ID) >= 1)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReaderWorksOverTls()
+        ' The stand-in's certificate is trusted by this machine (stubs/ReaderServer/setup-tls.sh); the reader checks it.
+        Using srv As New StandInServer(bTls:=True), r As New ReaderUnderTest(srv, "Reader 109", bUseSSL:=True)
+            Assert.StartsWith("https://", r.Reader.BuildBaseURL())
+            Assert.True(r.Saw("setup True"))
+            Assert.True(r.Saw("stream on"))
+            Assert.True(r.Saw("sync True"))
+            Assert.Equal(8, r.Reader.GetTableCount("users"))
+            r.Reader.RunActivityOnThread(New cLightReader.ActivitySendArguments With {.NumActivities = 2})
+            Assert.True(r.Saw("sent 2"))
+            Assert.Equal(2, srv.CountLines("'Reader 109' #"))
+            Assert.Equal(1, srv.CountLines("Connected: websocket stream of reader " & r.Reader.ID & " 'Reader 109' over TLS"))
+            Assert.Equal(0, srv.CountLines("TLS handshake failed"))
         End Using
     End Sub
 

@@ -6,21 +6,27 @@ Public Class StandInServer
     Implements IDisposable
 
     Public ReadOnly HttpPort As Integer = FreePort()
+    Public ReadOnly HttpsPort As Integer = FreePort()
     Public ReadOnly WebsocketPort As Integer
     Public ReadOnly DataFolder As String = Path.Combine(Path.GetTempPath(), "mr_srv_" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly UpdatesFolder As String = Path.Combine(DataFolder, "updates")
     Private ReadOnly m_lines As New List(Of String)
     Private ReadOnly m_process As Process
 
     Public Shared ReadOnly RepoRoot As String = FindRepoRoot()
 
-    Public Sub New(Optional bRawStream As Boolean = False, Optional sPassword As String = "admin")
-        WebsocketPort = If(bRawStream, HttpPort, FreePort())
-        Directory.CreateDirectory(DataFolder)
+    ' bTls: HTTPS and the secure websocket (on the HTTPS port) with the certificate that stubs/ReaderServer/setup-tls.sh makes;
+    ' bUpdates: also the update route on port 443, which the program's fixed update address (updates.example) reaches here.
+    Public Sub New(Optional bRawStream As Boolean = False, Optional bTls As Boolean = False, Optional bUpdates As Boolean = False)
+        WebsocketPort = If(bRawStream, HttpPort, If(bTls, HttpsPort, FreePort()))
+        Directory.CreateDirectory(UpdatesFolder)
         For Each sFile In Directory.GetFiles(Path.Combine(RepoRoot, "stubs", "ReaderServer", "data"), "*.csv")
             File.Copy(sFile, Path.Combine(DataFolder, Path.GetFileName(sFile)))
         Next
-        Dim psi As New ProcessStartInfo("mono", String.Format("""{0}"" /http_port={1} /ws_port={2} /https_port={3} /update_port=0 /data=""{4}"" /pass={5}",
-            Path.Combine(RepoRoot, "stubs", "ReaderServer", "bin", "Debug", "net48", "ReaderServer.exe"), HttpPort, WebsocketPort, FreePort(), DataFolder, sPassword)) With {
+        Dim sStub As String = Path.Combine(RepoRoot, "stubs", "ReaderServer")
+        Dim psi As New ProcessStartInfo("mono", String.Format("""{0}"" /http_port={1} /ws_port={2} /https_port={3} /update_port={6} /data=""{4}"" /updates=""{7}""{5}",
+            Path.Combine(sStub, "bin", "Debug", "net48", "ReaderServer.exe"), HttpPort, WebsocketPort, HttpsPort, DataFolder,
+            If(bTls OrElse bUpdates, " /cert=""" & Path.Combine(sStub, "cert", "server.pfx") & """ /cert_pass=readerserver-local", ""), If(bUpdates, 443, 0), UpdatesFolder)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         m_process = Process.Start(psi)
         AddHandler m_process.OutputDataReceived, Sub(s, e)
