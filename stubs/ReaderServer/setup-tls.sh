@@ -9,13 +9,14 @@ CERT="$HERE/cert"
 PFX_PASS="readerserver-local"   # protects only the local test pfx in cert/
 CA_NAME="readerserver-local-test-ca"
 
-# (1) A local CA and a server certificate for 127.0.0.1, localhost and updates.example.
+# (1) A local CA and a server certificate for 127.0.0.1, localhost and updates.example. Each CA gets a name of its
+# own: Mono's store keeps one certificate per name, so a CA made in another checkout must not replace this one.
 mkdir -p "$CERT"
 if [ ! -f "$CERT/ca.crt" ]; then
     echo "Making a local test CA in $CERT"
     rm -f "$CERT/server.pfx"
     openssl req -x509 -newkey rsa:2048 -nodes -sha256 -days 3650 -keyout "$CERT/ca.key" -out "$CERT/ca.crt" \
-        -subj "/CN=ReaderServer Local Test CA" \
+        -subj "/CN=ReaderServer Local Test CA $(date +%Y%m%d%H%M%S)-$RANDOM" \
         -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" 2>/dev/null
 fi
 if [ ! -f "$CERT/server.pfx" ]; then

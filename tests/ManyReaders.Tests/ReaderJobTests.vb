@@ -128,7 +128,7 @@ Public Class ReaderJobTests
                 Assert.True(r.Saw("setup True"))
                 ' The list download answers "invalid credential" to a credential the server never gave this reader.
                 GetType(cLightReader).GetField("m_sReaderCredential", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(r.Reader, sSetupCredential)
-                r.Reader.RunSyncOnThread()
+                r.Reader.SynchronizeLists(Nothing, "", sErr)
                 Assert.True(r.Saw("invalid credential"))
                 Assert.True(StandInServer.WaitFor(Function() srv.CountLines("'Reader 107' guid") >= 2, 20))
             End Using
