@@ -44,9 +44,9 @@ Public Class cAES256
     ''' <returns>Encrypted BYTE array</returns>
     ''' <remarks></remarks>
     Public Function Encrypt(ByVal plainBytes() As Byte, ByRef rijndaelManaged As RijndaelManaged) As Byte()
-        Return rijndaelManaged _
-          .CreateEncryptor() _
-          .TransformFinalBlock(plainBytes, 0, plainBytes.Length)
+        Using encryptor As ICryptoTransform = rijndaelManaged.CreateEncryptor()
+            Return encryptor.TransformFinalBlock(plainBytes, 0, plainBytes.Length)
+        End Using
     End Function
     ''' <summary>
     ''' Decrypt Byte Array using AES256
@@ -57,9 +57,9 @@ Public Class cAES256
     ''' <remarks></remarks>
     Public Function Decrypt(ByVal encryptedData() As Byte,
         ByVal rijndaelManaged As RijndaelManaged) As Byte()
-        Return rijndaelManaged _
-          .CreateDecryptor() _
-          .TransformFinalBlock(encryptedData, 0, encryptedData.Length)
+        Using decryptor As ICryptoTransform = rijndaelManaged.CreateDecryptor()
+            Return decryptor.TransformFinalBlock(encryptedData, 0, encryptedData.Length)
+        End Using
     End Function
     ''' <summary>
     ''' Encrypt Rijndael; takes a string and returns an encrypted BASE64 string using a 32 Byte HEX String AES256 Key
@@ -69,7 +69,9 @@ Public Class cAES256
     ''' <remarks></remarks>
     Public Function Encrypt(ByVal plainText As String, ByVal Key As String) As String
         Dim plainBytes() As Byte = Encoding.UTF8.GetBytes(plainText)
-        Return Convert.ToBase64String(Encrypt(plainBytes, GetRijndaelManaged(Key)))
+        Using rijndaelCipher As RijndaelManaged = GetRijndaelManaged(Key)
+            Return Convert.ToBase64String(Encrypt(plainBytes, rijndaelCipher))
+        End Using
     End Function
     ''' <summary>
     ''' Decrypt Rijndael; takes an encrypted BASE64 string and returns a plain text string given a 32 byte HEX string (UTF8) AES256 key
@@ -80,6 +82,8 @@ Public Class cAES256
     ''' <remarks></remarks>
     Public Function Decrypt(ByVal encryptedText As String, ByVal Key As String) As String
         Dim encryptedBytes() As Byte = Convert.FromBase64String(encryptedText)
-        Return Encoding.UTF8.GetString(Decrypt(encryptedBytes, GetRijndaelManaged(Key)))
+        Using rijndaelCipher As RijndaelManaged = GetRijndaelManaged(Key)
+            Return Encoding.UTF8.GetString(Decrypt(encryptedBytes, rijndaelCipher))
+        End Using
     End Function
 End Class

@@ -194,9 +194,9 @@ Public Class clsSHA1
 
         ConvertToWordArray = lWordArray
     End Function
-    ' AscB (Because Asc is ANSI)
+    ' AscB (Because Asc is ANSI): the character's low byte
     Private Function AscB(ByVal value As Char) As Byte
-        Return Convert.ToByte(value)
+        Return CByte(AscW(value) And &HFF)
     End Function
 
     Public Function CalcHashSHA1(ByVal sMessage As String) As String
@@ -280,12 +280,12 @@ Public Class clsSHA1
             Ralvaria.Utilities.modByteFunctions.Right("00000000" & Hex$(lE), 8))
     End Function
     Public Function CalcHashSHA1(ByVal ba() As Byte) As String
-        ' Convert bytearray to string, then calculate the SHA1-Checksum 
-        Return CalcHashSHA1(System.Text.Encoding.ASCII.GetString(ba, 0, ba.Length))
+        ' Convert bytearray to string (one character per byte), then calculate the SHA1-Checksum 
+        Return CalcHashSHA1(System.Text.Encoding.GetEncoding(28591).GetString(ba, 0, ba.Length))
     End Function
 
     Public Function CalcHashSHA1AsByteArray(ByVal ba() As Byte) As Byte()
-        Return HexStringToByteArray(CalcHashSHA1(System.Text.Encoding.ASCII.GetString(ba, 0, ba.Length)))
+        Return HexStringToByteArray(CalcHashSHA1(System.Text.Encoding.GetEncoding(28591).GetString(ba, 0, ba.Length)))
     End Function
     Public Function CalcHashSHA1AsByteArray(ByVal sMessage As String) As Byte()
         Return HexStringToByteArray(CalcHashSHA1(sMessage))

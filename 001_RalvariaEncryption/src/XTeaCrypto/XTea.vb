@@ -6,6 +6,9 @@ Public Class XTea
             Throw New ArgumentException("Data must be at least 1 character in length.")
         End If
 
+        ''One character per UTF-8 byte, so that non-ASCII text survives and lengths count bytes
+        Data = System.Text.Encoding.GetEncoding(28591).GetString(System.Text.Encoding.UTF8.GetBytes(Data))
+
         Dim filler As Integer = Data.Length Mod 8
 
         ''Fill data with zeros to length of 8 (to match encoding require of 64-bit)
@@ -28,7 +31,7 @@ Public Class XTea
             encodingKey = FormatKey(key)
         End If
 
-        If Data.Length Mod 8 <> 0 Then
+        If iLength <> 0 OrElse Data.Length Mod 8 <> 0 Then
 
             For i = 1 To filler
                 Data &= Chr(0)
@@ -38,7 +41,7 @@ Public Class XTea
 
         Dim data_10bit_lst As New System.Collections.ArrayList(Data.Length)
 
-        data_10bit_lst.AddRange(System.Text.Encoding.ASCII.GetBytes(Data))
+        data_10bit_lst.AddRange(System.Text.Encoding.GetEncoding(28591).GetBytes(Data))
 
         Dim retStr As String = String.Empty
         Dim tmp_bytes(1) As UInt32
@@ -111,7 +114,7 @@ Public Class XTea
 
         Next
 
-        Dim tmpStr As String = System.Text.Encoding.ASCII.GetString(tmp_9, 0, Data.Length)
+        Dim tmpStr As String = System.Text.Encoding.UTF8.GetString(tmp_9, 0, Data.Length)
         Dim tmpChars() As Char
         Dim intI As Integer
 
