@@ -110,7 +110,7 @@ Public Class cCHUID
 
                 ' iLast advances before the zero-length check, so Continue Do moves to the
                 ' next element instead of re-reading this one.
-                If iNext > aucChuid.Length - 1 Then
+                If iNext > m_CHUID_TLV.Value.Length - 1 Then
                     iLast = -1
                 Else
                     iLast = iNext

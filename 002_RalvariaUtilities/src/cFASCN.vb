@@ -341,10 +341,10 @@ Public Class cFASCN
     End Sub
 
     'Return LRC  (Last Row Parity) in string form.  First four bits are for each 'column'
-    'Fifth is of any parity failure in the four
+    'Fifth is the odd parity bit of the four, as on every other character
     Private Function LrcCreate() As String
         ' For example, column sums 7, 4, 2 and 1 give "1001". The two ones there make the fifth
-        ' bit "0", so the result is "10010".
+        ' bit "1", so the result is "10011".
         Dim iLRCFail(3) As Integer
         Dim iLRCCount As Integer
         Dim sLRC As String
@@ -357,7 +357,7 @@ Public Class cFASCN
             sLRC += iLRCFail(j).ToString()
         Next
 
-        sLRC += (iLRCCount Mod 2).ToString
+        sLRC += ((iLRCCount + 1) Mod 2).ToString
 
         Return sLRC
 

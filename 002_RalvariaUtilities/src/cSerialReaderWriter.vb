@@ -30,7 +30,7 @@ Public MustInherit Class cSerialReaderWriter
         End Property
         ''' <summary>
         ''' The line is comma-separated: name, hex command, verify type, verify data, card format.
-        ''' With a single field only HexCmd is set and baCmd stays Nothing.
+        ''' With a single field only HexCmd and baCmd are set.
         ''' </summary>
         Public Sub New(sCommandLine As String)
             m_sCommandLine = sCommandLine
@@ -38,6 +38,7 @@ Public MustInherit Class cSerialReaderWriter
             If ia.Length = 1 Then
                 Name = "Raw Hex Send"
                 HexCmd = ia(0)
+                baCmd = HexStringToByteArray(HexCmd)
             ElseIf ia.Length >= 2 Then
                 Name = ia(CMD_PART.CMD_NAME)
                 HexCmd = ia(CMD_PART.CMD_HEX)
@@ -386,10 +387,14 @@ Public MustInherit Class cSerialReaderWriter
             'Need to reset command
             swTimeout.Reset()
             swTimeout.Start()
-            If m_serialPort.IsOpen Then
-                m_serialPort.DiscardInBuffer()
-                SendCommand(0)
-            End If
+            Try
+                If m_serialPort.IsOpen Then
+                    m_serialPort.DiscardInBuffer()
+                    SendCommand(0)
+                End If
+            Catch ex As Exception
+                RaiseEvent CommsError("SerialTimedOut: " & ex.Message)
+            End Try
 
             ' With the sequence off, only this one resend happens. The stopwatch stays reset until
             ' the next send starts it again.
@@ -448,6 +453,7 @@ Public MustInherit Class cSerialReaderWriter
             Next
             If bGoodInit = False Then
                 m_IsOpen = False
+                m_serialPort.Close()
                 sErr = "Initialize String Failed"
             Else
 
@@ -524,16 +530,19 @@ Public MustInherit Class cSerialReaderWriter
             Catch ex As Exception
                 'so much for that idea
             End Try
-            If Not m_serialPort.IsOpen Then Return -1
-        End If
-
-        If baSend IsNot Nothing Then
-            m_serialPort.Write(baSend, 0, baSend.Length)
+            If Not m_serialPort.IsOpen Then
+                If m_bHandlerCreated Then AddHandler m_serialPort.DataReceived, AddressOf SerialPort_DataReceived
+                Return -1
+            End If
         End If
 
         Try
+            If baSend IsNot Nothing Then
+                m_serialPort.Write(baSend, 0, baSend.Length)
+            End If
+
             ' This blocks until the first byte arrives or ReadTimeout runs out, then waits 50 ms
-            ' for the rest. A timeout or read error returns -1 and leaves baRecv as Nothing.
+            ' for the rest. A timeout or a write or read error returns -1 and leaves baRecv as Nothing.
             iRead = m_serialPort.ReadByte()
             Thread.Sleep(50)
             iNumBytes = m_serialPort.BytesToRead + 1
@@ -641,9 +650,11 @@ Public MustInherit Class cSerialReaderWriter
 
             If ReverseUidBytes Then
                 ReDim ba(0 To ba.Length - 1 - dropCount)
-                For i = dropCount To ba.Length - 1
+                For i = 0 To ba.Length - 1
                     ba(i) = baOriginal(baOriginal.Length - 1 - i)
                 Next
+            ElseIf dropCount > 0 Then
+                ba = baOriginal.Skip(dropCount).ToArray()
             End If
 
             ' In Identify mode this uses whatever command was last set. If it is Nothing, the
@@ -686,14 +697,15 @@ Public MustInherit Class cSerialReaderWriter
         End Try
     End Sub
 
-    Public Function CommandListAndIndexValid() As Boolean
+    Public Function CommandListAndIndexValid(Optional iIndex As Integer = -1) As Boolean
         Dim bGoodData As Boolean = True
-        ' CommandIndex must point at an entry that holds at least one comma.
+        ' The index (CommandIndex unless one is given) must point at an entry that holds at least one comma.
+        If iIndex < 0 Then iIndex = CommandIndex
         If CommandList Is Nothing Then
             bGoodData = False
-        ElseIf CommandIndex > CommandList.Count - 1 Then
+        ElseIf iIndex > CommandList.Count - 1 Then
             bGoodData = False
-        ElseIf Not CommandList.Item(CommandIndex).Contains(",") Then
+        ElseIf Not CommandList.Item(iIndex).Contains(",") Then
             'need to require at least one ",":  not sure this is the best way to do it:
             bGoodData = False
         End If
@@ -744,7 +756,7 @@ Public MustInherit Class cSerialReaderWriter
         swTimeout.Start()
         ' The check needs a comma in the entry, so a command built here always has at least a name
         ' and a hex field.
-        If CommandListAndIndexValid() Then
+        If CommandListAndIndexValid(iCommand) Then
             CurrentCommand = New SerialCommand(CommandList.Item(iCommand))
 
             ' Command 0 starts a new read cycle, so the time-to-read stopwatch restarts here.

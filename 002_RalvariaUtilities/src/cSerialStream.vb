@@ -15,7 +15,7 @@ Public Class cSerialStream
         End Get
         Set(ByVal value As String)
 
-            If ("HEX,HEX2,ASC".Contains(value)) Then
+            If Array.IndexOf("HEX,HEX2,ASC".Split(","c), value) >= 0 Then
                 m_sMode = value
             Else
                 ' Any value not accepted above leaves the reader in HEX mode.
@@ -107,7 +107,7 @@ Public Class cSerialStream
         SetOpen(m_serialPort.IsOpen)
 
         If m_serialPort.IsOpen = False Then
-            sErr = "Initialize String Failed"
+            If String.IsNullOrEmpty(sErr) Then sErr = "Initialize String Failed"
             Return False
         End If
 

@@ -295,12 +295,12 @@ Public Class cWiegandBadgeInput
         '   i.e. "10001" and not 4-bit groupings reversed 0000 0001 0001 = 000000010001 = "000000010001 "
         '
         If Not (m_WF Is Nothing) Then
-            ' Runs when Reverse_Byte_Order is False. It left-pads to a multiple of 8, then
+            ' Runs when Reverse_Byte_Order is True. It left-pads to a multiple of 8, then
             ' reverses the order of the 8-bit groups while keeping the bit order inside each
             ' group. Example: 10 bits 1100000001 get 6 zeros, giving 00000011 00000001, which
             ' becomes 0000000100000011. The padding stays, so BinaryString can be longer than
             ' WiegandLength.
-            If Not m_WF.Reverse_Byte_Order Then
+            If m_WF.Reverse_Byte_Order Then
                 If m_sBinaryString.Length > 0 Then
                     Dim nRem As Integer = m_sBinaryString.Length Mod 8
 
@@ -952,7 +952,7 @@ Public Class cWiegandBadgeInput
         Else
             Dim nStfIdx As Integer = 0
             For strIdx = FieldStart To nStfLen - 1
-                aOutputStrings(nStfLen - strIdx - 1) = sStringInput(nStfIdx).ToString()
+                aOutputStrings(FieldStart + nStfLen - strIdx - 1) = sStringInput(nStfIdx).ToString()
                 nStfIdx += 1
             Next
         End If
@@ -1134,8 +1134,8 @@ Public Class cWiegandBadgeInput
     '-----------------------------------------------------------------------------------------------
     Private Function Modify(ByVal lNum As Long, ByVal sModifyBy As String, bInverse As Boolean) As Long
         ' Returned unchanged when there is no operator, the number does not parse, or a division
-        ' by zero throws; callers then store -1 as the value.
-        Dim lRet As Long = -1
+        ' by zero throws.
+        Dim lRet As Long = lNum
         Dim nVal As Decimal = 0.0
         ' The first operator character found wins, in the order +, -, *, /. Every occurrence of it
         ' is removed and the rest is parsed as Decimal. With bInverse the opposite operation is

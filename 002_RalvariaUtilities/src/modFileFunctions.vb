@@ -103,9 +103,9 @@ Public Module modFileFunctions
         Return GetFileContents
     End Function
 
-    Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "", Optional ByVal bAppend As Boolean = False) As Boolean
+    Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "", Optional ByVal bAppend As Boolean = False) As Boolean
         Dim bAns As Boolean = False
-        Dim objReader As StreamWriter
+        Dim objReader As StreamWriter = Nothing
 
         Try
             objReader = New StreamWriter(FullPath, bAppend)
@@ -114,15 +114,19 @@ Public Module modFileFunctions
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
+            Try
+                If objReader IsNot Nothing Then objReader.Dispose()
+            Catch
+            End Try
         End Try
 
         Return bAns
 
     End Function
 
-    Public Function SaveFileUTF8(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "", Optional ByVal bAppend As Boolean = False) As Boolean
+    Public Function SaveFileUTF8(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "", Optional ByVal bAppend As Boolean = False) As Boolean
         Dim bAns As Boolean = False
-        Dim objReader As StreamWriter
+        Dim objReader As StreamWriter = Nothing
 
         Try
             objReader = New StreamWriter(FullPath, bAppend, System.Text.Encoding.UTF8)
@@ -131,6 +135,10 @@ Public Module modFileFunctions
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
+            Try
+                If objReader IsNot Nothing Then objReader.Dispose()
+            Catch
+            End Try
         End Try
 
         Return bAns

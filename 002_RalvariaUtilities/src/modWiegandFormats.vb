@@ -361,7 +361,7 @@ Public Module modWiegandFormats
 
                     Items = Split(Mid(iWFField, InStr(1, iWFField, "=") + 1), ",")
 
-                    If Items.Length < 4 And Items.Length > 6 Then
+                    If Items.Length < 4 Or Items.Length > 6 Then
                         Exit Do
                     End If
 
@@ -383,7 +383,7 @@ Public Module modWiegandFormats
 
                     Dim sModifier As String = ""
                     If Items.Length = 6 Then
-                        sModifier = Items(5)
+                        sModifier = Trim(Items(5))
                     End If
 
                     Dim newField As New WIEGAND_FIELD(Trim(Items(0)), CInt(Items(1)), CInt(Items(2)), rdRead, rdConvert, sModifier)
@@ -565,7 +565,7 @@ Public Module modWiegandFormats
 
                     Items = Split(Mid(iFieldName, InStr(1, iFieldName, "=") + 1), ",")
 
-                    If Items.Length < 4 And Items.Length > 6 Then
+                    If Items.Length < 4 Or Items.Length > 6 Then
                         Exit Do
                     End If
 
@@ -582,6 +582,7 @@ Public Module modWiegandFormats
                     End If
 
 
+                    rdConvert = WIEGAND_READ_CONVERSIONS.DEC
                     If Items.Length = 5 Or Items.Length = 6 Then
                         Select Case Trim(Items(4)).ToUpper()
                             Case "DEC"
@@ -597,7 +598,7 @@ Public Module modWiegandFormats
 
                     Dim sModifier As String = ""
                     If Items.Length = 6 Then
-                        sModifier = Items(5)
+                        sModifier = Trim(Items(5))
                     End If
 
                     ' build the wiegand field object from the wiegand format data
@@ -713,9 +714,8 @@ Public Module modWiegandFormats
     End Function
 
     Public Sub WriteDefaultWiegandFormats(ByVal sFilename As String)
-        ' File.Copy without overwrite throws an IOException when WF.INI already exists at the
-        ' target.
-        File.Copy(GetApplicationExecutablePath() & "Common\WF.INI", GetApplicationExecutablePath() & "WF.INI")
+        ' File.Copy without overwrite throws an IOException when sFilename already exists.
+        File.Copy(GetApplicationExecutablePath() & "Common\WF.INI", sFilename)
     End Sub
 
     ''' <summary>
@@ -863,7 +863,7 @@ Public Module modWiegandFormats
 
             Dim m As Integer = 0
             For i As Integer = FieldStart To d - 1
-                aOutputStrings(d - i) = CStr(sStringInput.Chars(m))
+                aOutputStrings(FieldStart + d - 1 - i) = CStr(sStringInput.Chars(m))
                 m = m + 1
             Next
         End If
@@ -873,9 +873,9 @@ Public Module modWiegandFormats
     ' instead of getting bits from an existing stream, can be used for making a template out
     ' start with just the facility code and card number
     Public Function CreateStandard26BitWiegandStream(ByVal iFacCode As Integer, ByVal iEmployeeBadgNo As Long) As String
-        ' Even parity is taken over the 8 facility bits only, and odd parity over the 16
-        ' card-number bits only. Left to right, the result is even parity, facility code, card
-        ' number, odd parity.
+        ' Even parity is taken over the first 12 data bits (the 8 facility bits and the top 4
+        ' card-number bits), and odd parity over the last 12. Left to right, the result is even
+        ' parity, facility code, card number, odd parity.
         Dim sCardNumberBinary As String
         Dim sFacCodeBinary As String
         Dim sEvenParityBits As String
@@ -886,8 +886,8 @@ Public Module modWiegandFormats
         sCardNumberBinary = d2b(iEmployeeBadgNo, 16)
         sFacCodeBinary = d2b(iFacCode, 8)
 
-        sEvenParityBits = GetParity(sFacCodeBinary, False)
-        sOddParityBits = GetParity(sCardNumberBinary, True)
+        sEvenParityBits = GetParity(sFacCodeBinary & sCardNumberBinary.Substring(0, 4), False)
+        sOddParityBits = GetParity(sCardNumberBinary.Substring(4), True)
 
         sRaw26BitCardStream = sEvenParityBits & sFacCodeBinary & sCardNumberBinary & sOddParityBits
 
