@@ -53,7 +53,7 @@ Public NotInheritable Class TypeConvertor
 
         'Defines the SQLDbType -> NET System Type mappings.
         Dim m As New SQLToDbTypeMapEntry(GetType(Boolean), SqlDbType.Bit) : _SQLServerDbTypeList.Add(m)
-        m = New SQLToDbTypeMapEntry(GetType(Byte), SqlDbType.Char) : _SQLServerDbTypeList.Add(m)
+        m = New SQLToDbTypeMapEntry(GetType(Byte), SqlDbType.TinyInt) : _SQLServerDbTypeList.Add(m)
         m = New SQLToDbTypeMapEntry(GetType(Byte()), SqlDbType.Binary) : _SQLServerDbTypeList.Add(m)
         m = New SQLToDbTypeMapEntry(GetType(Date), SqlDbType.DateTime) : _SQLServerDbTypeList.Add(m)
         m = New SQLToDbTypeMapEntry(GetType(Date), SqlDbType.Date) : _SQLServerDbTypeList.Add(m)

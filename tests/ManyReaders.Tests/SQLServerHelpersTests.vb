@@ -46,6 +46,7 @@ Public Class SQLServerHelpersTests
     Public Sub SqlServerBranchesBuildTheirText()
         Dim db As New cDb("", cDb.dbTypeSqlServer)
         Assert.Equal("SELECT TOP 5 a FROM t", db.NewDbCommand("SELECT a FROM t LIMIT 5", New SqlClient.SqlConnection()).CommandText)
+        Assert.Equal(SqlDbType.TinyInt, DirectCast(db.NewDbParameter("b", DbType.Byte, 1), SqlClient.SqlParameter).SqlDbType)
         ' T-SQL CREATE TABLE read off a SQLite table.
         Dim sErr As String = "", sSQL As String = ""
         Using conn As New SQLiteConnection("Data Source=:memory:")
