@@ -2461,7 +2461,7 @@ Public Class cDb
             Case DB_TYPES.SQLITE
                 SQL_DATE = String.Format("{0:yyyy-MM-dd HH:mm:ss.ffffff}", dtNow)
             Case DB_TYPES.SQLSERVER
-                SQL_DATE = "GETUTCDATE(" & dtNow & ")"
+                SQL_DATE = String.Format("{0:yyyy-MM-ddTHH:mm:ss.fff}", dtNow)
             Case Else
                 Throw New Exception("Unsupported Database Type: " & GetDbConnNameType(g_iConnType))
         End Select

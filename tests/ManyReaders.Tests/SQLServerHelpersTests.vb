@@ -47,6 +47,7 @@ Public Class SQLServerHelpersTests
         Dim db As New cDb("", cDb.dbTypeSqlServer)
         Assert.Equal("SELECT TOP 5 a FROM t", db.NewDbCommand("SELECT a FROM t LIMIT 5", New SqlClient.SqlConnection()).CommandText)
         Assert.Equal(SqlDbType.TinyInt, DirectCast(db.NewDbParameter("b", DbType.Byte, 1), SqlClient.SqlParameter).SqlDbType)
+        Assert.Equal("2024-05-06T07:08:09.123", cDb.SQL_DATE(New Date(2024, 5, 6, 7, 8, 9, 123), DB_TYPES.SQLSERVER))
         ' T-SQL CREATE TABLE read off a SQLite table.
         Dim sErr As String = "", sSQL As String = ""
         Using conn As New SQLiteConnection("Data Source=:memory:")
