@@ -57,6 +57,23 @@ Public Class DatabaseLoggerTests
     End Sub
 
     <Fact>
+    Public Sub EntriesOfARolledBackBatchStayQueuedAndUnheard()
+        LogQueueHandler.SetLogProcessedHandler(Nothing, Nothing, m_sDir) ' both entries wait for one batch
+        m_db.ExecuteNonQuery("CREATE TRIGGER refuse BEFORE INSERT ON server_logs WHEN NEW.data LIKE 'refused%' BEGIN SELECT RAISE(ABORT, 'refused'); END")
+        DatabaseLogger.AddToDatabaseLog("kept " & m_sDir, LOG_TYPE.INFO, LOG_SOURCE.DATABASE)
+        DatabaseLogger.AddToDatabaseLog("refused " & m_sDir, LOG_TYPE.INFO, LOG_SOURCE.DATABASE)
+        LogQueueHandler.SetLogProcessedHandler(Sub(lst) lst.ForEach(AddressOf m_heard.Add), m_db, "server_logs", m_sDir)
+        Thread.Sleep(500)
+        m_db.ExecuteNonQuery("DROP TRIGGER refuse")
+        LogAndHear("after " & m_sDir, LOG_TYPE.INFO)
+        Dim lstParams As New List(Of DbParameter) From {m_db.NewDbParameter("d", DbType.String, "% " & m_sDir)}
+        Dim dt As DataTable = m_db.GetDataTableBySQL("SELECT id, data FROM server_logs WHERE data LIKE @d ORDER BY id", lstParams)
+        Assert.Equal("refused|kept|after", String.Join("|", dt.Rows.Cast(Of DataRow).Select(Function(r) r("data").ToString().Split(" "c)(0))))
+        Assert.Equal(String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) $"{r("id")}|{r("data")}")),
+                     String.Join(";", m_heard.Where(Function(e) e.sMsg.EndsWith(m_sDir)).OrderBy(Function(e) e.iID).Select(Function(e) $"{e.iID}|{e.sMsg}")))
+    End Sub
+
+    <Fact>
     Public Sub EntriesTheDatabaseCannotTakeGoToTheLogFile()
         LogAndHear("before " & m_sDir, LOG_TYPE.INFO)
         m_db.ExecuteNonQuery("DROP TABLE server_logs")

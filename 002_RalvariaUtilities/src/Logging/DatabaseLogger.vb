@@ -204,6 +204,7 @@ Public Class LogQueueHandler
                     txn.Dispose()
                     txn = Nothing
                 Catch ex As Exception
+                    bGood = False
                 End Try
             End If
 
@@ -214,6 +215,9 @@ Public Class LogQueueHandler
             End If
 
         End Try
+
+        ' Entries of a batch that was not committed go back on the queue, to be tried again.
+        If Not bGood Then lgProcessed.ForEach(AddressOf logQueue.Enqueue) : lgProcessed.Clear()
 
         If lgProcessed.Count > 0 Then
             ' The handler runs after the connection is closed. Each entry carries the iID read
