@@ -28,7 +28,8 @@ Public Module modCommandLine
                 proc.Start()
 
                 Dim sr As StreamReader = proc.StandardOutput
-                Dim ser As StreamReader = proc.StandardOutput
+                Dim ser As StreamReader = proc.StandardError
+                Dim serText As Task(Of String) = ser.ReadToEndAsync()
 
                 While Not sr.EndOfStream
                     Try
@@ -42,6 +43,7 @@ Public Module modCommandLine
                     End Try
                 End While
 
+                strError = serText.Result
                 ser.Close()
                 proc.Close()
             Catch ex As Exception

@@ -21,6 +21,16 @@ Public Class CommandLineTests
     End Sub
 
     <Fact>
+    Public Sub ErrorTextComesBackEvenWhenThereIsMoreThanAPipeHolds()
+        Environment.SetEnvironmentVariable("PATH", PathWithStub())
+        Dim sErr As String = ""
+        Dim t As Task(Of String) = Task.Run(Function() modCommandLine.runProcess("seq", "", "20000 >&2; echo done", sErr))
+        Assert.True(t.Wait(20000))
+        Assert.Equal("done" & vbLf, t.Result)
+        Assert.Equal(String.Join(vbLf, Enumerable.Range(1, 20000)) & vbLf, sErr)
+    End Sub
+
+    <Fact>
     Public Sub EmptyCommandAndMissingShellAreReported()
         Assert.Equal("Empty Command!", modCommandLine.runProcess(""))
         Dim sPath As String = Environment.GetEnvironmentVariable("PATH")
