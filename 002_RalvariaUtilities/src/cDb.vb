@@ -2352,7 +2352,7 @@ Public Class cDb
             Dim sRenameSQL As String = "ALTER TABLE " & sTableNew & " RENAME TO " & sTableName
 
             If TypeOf conn Is SqlConnection Then    'SQL SERVER USES DIFFERENT CREATEa
-                sRenameSQL = "SELECT * INTO " & sTableName & " FROM " & sTableNew
+                sRenameSQL = "EXEC sp_rename '" & sTableNew & "', '" & sTableName & "'"
 
                 'turn on identity insert on the new table
                 sCreateSQL = "SET IDENTITY_INSERT " & sTableNew & " ON"
