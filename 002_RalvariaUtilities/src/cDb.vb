@@ -1474,7 +1474,7 @@ Public Class cDb
             adapter.Fill(table)
             Return table
         Catch ex As System.Exception
-            Return Nothing
+            Throw
         End Try
     End Function
 
@@ -1820,6 +1820,7 @@ Public Class cDb
 
 
         Catch ex As Exception
+            sErr = ex.Message
             DatabaseLogger.AddToDatabaseLog("CreateTableIfNecessary: " & sErr, LOG_TYPE.ERROR, LOG_SOURCE.DATABASE)
             Return False
         Finally
@@ -2063,8 +2064,8 @@ Public Class cDb
             End If
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-            'do not try to handle error
-
+            'the caller reports the failure
+            Throw
         Finally
             If bCloseConnOnExit AndAlso Not conn Is Nothing Then
                 If conn.State = ConnectionState.Open Then
@@ -2389,6 +2390,7 @@ Public Class cDb
             Return iRes >= 0
 
         Catch ex As Exception
+            sErr = ex.Message
             Return False
 
         Finally
