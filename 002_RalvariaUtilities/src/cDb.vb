@@ -470,7 +470,8 @@ Public Class cDb
         Catch ex As Exception
             DatabaseLogger.AddToDatabaseLog("GetFieldFromDB: " & GetExceptionText(ex), logging.LOG_TYPE.ERROR, logging.LOG_SOURCE.DATABASE)
         Finally
-            'close the command and connection
+            'close the reader, command and connection
+            If reader IsNot Nothing Then reader.Close()
             If Not bProvidedConnection Then
                 CloseCmdAndConn(cmd, conn)
             End If
