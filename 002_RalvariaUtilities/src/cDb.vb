@@ -730,7 +730,7 @@ Public Class cDb
     End Function
 
     Public Function GetIDFromField(sFieldValue As String, sTable As String, Optional sField As String = "name" _
-                                   , Optional vNull As Object = 1 _
+                                   , Optional vNull As Object = -1 _
                                    , Optional bSearchDeleted As Boolean = False _
                                    , Optional conn As System.Data.Common.DbConnection = Nothing _
                                    , Optional trans As System.Data.Common.DbTransaction = Nothing, Optional bUseLikeInsteadofEquals As Boolean = False) As Int32
@@ -812,7 +812,7 @@ Public Class cDb
 
             'if did not find data, then set value to oNULL
             If Not bFoundData Then
-                iReturnData = -1
+                iReturnData = vNull
             End If
 
             'close the reader if need to run another query
