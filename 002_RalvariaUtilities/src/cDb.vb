@@ -1924,7 +1924,7 @@ Public Class cDb
         If Not rows Is Nothing AndAlso rows.Count > 0 Then
             If dbType = DB_TYPES.SQLITE Then
                 Return rows(0)("sql")
-            ElseIf dbType = DB_TYPES.ODBC Then
+            ElseIf dbType = DB_TYPES.MYSQL OrElse dbType = DB_TYPES.ODBC Then
 
                 If rows(0).Table.Columns.IndexOf("create table") >= 0 Then
                     Return rows(0)("create table").ToString.Replace(vbCr, "").Replace(vbLf, "")
