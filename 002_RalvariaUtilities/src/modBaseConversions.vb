@@ -296,7 +296,7 @@ Public Module modBaseConversions
                 Next
             End If
 
-            Return bytes
+            Return returnBytes
 
         End Function
 
