@@ -81,7 +81,7 @@ Public Module modGeneral
 		Try
 
 			sb.AppendLine("--------------------------------------------")
-			sb.AppendLine(Date.Now.ToString("yyyy-MM-dd hh:mm:ss"))
+			sb.AppendLine(Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
 			sb.AppendLine("Please email this file to support@vendor.example")
 			sb.AppendLine("along with a description of what you were doing")
 			sb.AppendLine("--------------------------------------------")
