@@ -240,13 +240,13 @@ L0:
 
 	Public Function ReadAllLines(ByVal sFile As String) As List(Of String)
 		Dim lo As New List(Of String)
-		Dim sr As New StreamReader(sFile)
-		Dim s As String
-		While sr.EndOfStream = False
-			s = sr.ReadLine
-			If Not s.Trim = "" Then lo.Add(s)
-		End While
-		sr.Close()
+		Using sr As New StreamReader(sFile)
+			Dim s As String
+			While sr.EndOfStream = False
+				s = sr.ReadLine
+				If Not s.Trim = "" Then lo.Add(s)
+			End While
+		End Using
 		Return lo
 
 	End Function
