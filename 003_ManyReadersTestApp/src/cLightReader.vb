@@ -395,7 +395,7 @@ Public Class cLightReader
         Dim sRet As String = ""
         Dim bRet As Boolean = False
 
-        Dim sPostParams As String = "&badge_no=" & sLogin & "&pass=" & sPass & "&guid=" & m_sGUID & "&name=" & sReaderName
+        Dim sPostParams As String = "&badge_no=" & HttpUtility.UrlEncode(sLogin) & "&pass=" & HttpUtility.UrlEncode(sPass) & "&guid=" & m_sGUID & "&name=" & HttpUtility.UrlEncode(sReaderName)
         Dim sFullURL As String = ""
         sFullURL = BuildBaseURL() & "/reader_setup"
 
@@ -420,14 +420,15 @@ Public Class cLightReader
             bRet = True
             sErr = sRet
         Else
+            bRet = False
             Try
                 Dim results As SetupResult = JsonConvert.DeserializeObject(Of SetupResult)(sRet)
                 If Not String.IsNullOrEmpty(results.credential) Then
                     m_sReaderCredential = results.credential
                     m_iReaderID = results.reader_id
                     RaiseEvent ReaderIDSet(Me, m_iReaderID)
+                    bRet = True
                 End If
-                bRet = True
                 sErr = ""
             Catch
             End Try

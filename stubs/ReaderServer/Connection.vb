@@ -53,13 +53,14 @@ Public Module Connection
         End Try
     End Sub
 
-    ''' <summary>POST /reader_setup: &amp;badge_no=&amp;pass=&amp;guid=&amp;name= (DoReaderSetup).</summary>
+    ''' <summary>POST /reader_setup: &amp;badge_no=&amp;pass=&amp;guid=&amp;name= (DoReaderSetup); badge_no, pass and name are form-encoded.</summary>
     Private Sub ReaderSetup(s As Stream, req As HttpRequest)
         Dim sBody As String = req.BodyText()
-        Dim sUser As String = ServerState.ParseURL(sBody, "badge_no")
+        Dim decode As Func(Of String, String) = Function(sField) Uri.UnescapeDataString(ServerState.ParseURL(sBody, sField).Replace("+", " "))
+        Dim sUser As String = decode("badge_no")
         Dim sGuid As String = ServerState.ParseURL(sBody, "guid")
-        Dim sName As String = ServerState.ParseURL(sBody, "name")
-        If Not State.LoginOk(sUser, ServerState.ParseURL(sBody, "pass")) Then
+        Dim sName As String = decode("name")
+        If Not State.LoginOk(sUser, decode("pass")) Then
             Log("Setup refused (bad login '" & sUser & "') for " & sName & " guid " & sGuid)
             HttpRequest.RespondText(s, 401, "invalid login")
             Return

@@ -148,6 +148,52 @@ Public Class ReaderJobTests
             Assert.Equal(iLines, srv.CountLines("'Reader 108'"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ReaderNameWithAmpersandAndPlusReachesTheServerWhole()
+        Using srv As New StandInServer(), r As New ReaderUnderTest(srv, "R&D + 111")
+            Assert.True(r.Saw("setup True"))
+            Assert.Equal(1, srv.CountLines("'R&D + 111' guid"))
+        End Using
+    End Sub
+
+    ' A reader with a saved id and credential on a port where only what the test sets up listens.
+    Private Shared Function NewReader(iPort As Integer) As cLightReader
+        Return New cLightReader("127.0.0.1", iPort, iPort, iPort, False, "Reader 110", DeviceManagement.GenerateHash("Reader 110"), "admin", "admin", 1, "x",
+                                0, 0, ":memory:", New cLightReader.ActivitySendArguments(), False, Path.GetTempPath())
+    End Function
+
+    ' Answers the next requests on a free port with these replies, one each, then closes; returns the port.
+    Private Shared Function ServeReplies(ParamArray sReplies As String()) As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Task.Run(Sub()
+                     For Each sReply In sReplies
+                         Using c = l.AcceptTcpClient(), s = c.GetStream()
+                             Threading.Thread.Sleep(500)
+                             Dim buf(65535) As Byte
+                             While s.DataAvailable
+                                 s.Read(buf, 0, buf.Length)
+                             End While
+                             Dim ba As Byte() = System.Text.Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & vbCrLf & sReply)
+                             s.Write(ba, 0, ba.Length)
+                             c.Client.Shutdown(Net.Sockets.SocketShutdown.Send)
+                         End Using
+                     Next
+                     l.Stop()
+                 End Sub)
+        Return CType(l.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
+    <Fact>
+    Public Sub SetupErrorInASuccessReplyIsAFailure()
+        ' HTTP 200 with an error body, as plain text or as JSON without a credential.
+        Using r As cLightReader = NewReader(ServeReplies("error : invalid login", "{""result"":""error"",""message"":""invalid login""}"))
+            Dim sErr As String = ""
+            Assert.False(r.DoReaderSetup("admin", "wrong", r.Name, sErr))
+            Assert.False(r.DoReaderSetup("admin", "wrong", r.Name, sErr))
+        End Using
+    End Sub
 End Class
 
 <CollectionDefinition("stand-in server", DisableParallelization:=True)>
