@@ -1323,7 +1323,7 @@ Public Class cLightReader
 
                     memStream.Write(buffer, 0, bytesReadCount)
                     iCount += 1
-                    If totalDownloadedByte < Response.ContentLength Then
+                    If Response.ContentLength < 0 OrElse totalDownloadedByte < Response.ContentLength Then
                         bytesReadCount = responseStream.Read(buffer, 0, buffer.Length)
                         totalDownloadedByte += bytesReadCount
                     Else

@@ -194,6 +194,15 @@ Public Class ReaderJobTests
             Assert.False(r.DoReaderSetup("admin", "wrong", r.Name, sErr))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ListDownloadWithoutAContentLengthIsReadWhole()
+        Using r As cLightReader = NewReader(ServeReplies(New String("z"c, 600000)))
+            Dim ba As Byte() = Nothing
+            r.DownloadFileBinary(ba, "/all_lists", "&reader_id=1", "")
+            Assert.Equal(600000, ba.Length)
+        End Using
+    End Sub
 End Class
 
 <CollectionDefinition("stand-in server", DisableParallelization:=True)>
