@@ -151,7 +151,9 @@ Public Class cReaderStream
             Else
 
                 ' A Thread can be started only once, so each reconnect needs a new thread. Picking
-                ' the thread also follows the current ports.
+                ' the thread also follows the current ports. The old thread and websocket are stopped
+                ' first, so they do not keep trying next to the new ones.
+                StopReaderStream()
                 CreateReaderStreamThread()
                 StartReaderStream()
 
@@ -201,6 +203,10 @@ Public Class cReaderStream
 
         Try
             If ws IsNot Nothing Then
+                RemoveHandler ws.MessageReceived, AddressOf WebSocketClientMessage
+                RemoveHandler ws.Closed, AddressOf WebsocketConnectionClosed
+                RemoveHandler ws.Error, AddressOf WebsocketConnectionError
+                RemoveHandler ws.Opened, AddressOf WebsocketConnectionOpened
                 ws.Close()
                 ws.Dispose()
                 ws = Nothing
@@ -416,6 +422,7 @@ Public Class cReaderStream
             Dim request As Byte() = Text.Encoding.ASCII.GetBytes(sSendHTTPREq)
             stream.Write(request, 0, request.Length)
         Catch ex As Exception
+            If client IsNot Nothing Then client.Close()
             client = Nothing
         End Try
         Return (client)

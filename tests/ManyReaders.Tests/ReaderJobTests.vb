@@ -203,6 +203,27 @@ Public Class ReaderJobTests
             Assert.Equal(600000, ba.Length)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RawStreamMakesOneConnectionAfterTheServerWasDown()
+        ' Nothing listens for two watchdog ticks; then one connection arrives, not one per tick.
+        Dim iPort As Integer = StandInServer.FreePort()
+        Using r As cLightReader = NewReader(iPort)
+            r.StartReaderStream()
+            Threading.Thread.Sleep(21000)
+            Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, iPort)
+            l.Start()
+            Threading.Thread.Sleep(3000)
+            Dim lst As New List(Of Net.Sockets.TcpClient)
+            While l.Pending()
+                lst.Add(l.AcceptTcpClient())
+            End While
+            Dim iConnections As Integer = lst.Count
+            lst.ForEach(Sub(c) c.Close())
+            l.Stop()
+            Assert.Equal(1, iConnections)
+        End Using
+    End Sub
 End Class
 
 <CollectionDefinition("stand-in server", DisableParallelization:=True)>
