@@ -135,6 +135,8 @@ Public Class cLightReader
     Private m_bMoreUserDataAvailable As Boolean = False
 
     Private m_bSendingActivityLockObject = New Object
+    'Sending activities and a synchronization share the reader's one database connection, so they take turns.
+    Private m_readerDBLockObject As Object = New Object
     Private m_bRunningActivity As Boolean = False
 
     Private m_tMainThread As Thread = Nothing
@@ -549,7 +551,9 @@ Public Class cLightReader
     Private Sub RunSendActivity(obj As Object)
         Try
             FuzzDelay(TRANSACTION_SIZE)
-            SendAnActivity(obj)
+            SyncLock m_readerDBLockObject
+                SendAnActivity(obj)
+            End SyncLock
         Catch ex As Exception
         End Try
         SyncLock m_bSendingActivityLockObject
@@ -561,7 +565,9 @@ Public Class cLightReader
 
             RaiseEvent SynchronizationStart(Me, "RunSyncProc")
             Dim sErr As String = ""
-            RunSynchronization(sErr)
+            SyncLock m_readerDBLockObject
+                RunSynchronization(sErr)
+            End SyncLock
 
         Catch ex As Exception
         End Try
