@@ -225,6 +225,7 @@ Public Class cLightReader
     Private Sub StartReaderSetupTimer()
 
         If String.IsNullOrEmpty(m_sReaderCredential) Then
+            If m_tmrReaderSetup IsNot Nothing Then m_tmrReaderSetup.Dispose()
             m_tmrReaderSetup = New Threading.Timer(AddressOf RunReaderSetup, Nothing, 0, 10000)
         Else
             StartReaderStreamStopReaderSetupTimer()
@@ -310,7 +311,7 @@ Public Class cLightReader
     End Sub
     Public Sub RunActivityOnThread(ByVal actArgs As cLightReader.ActivitySendArguments)
         'Are we running a long download in the background? If so, let it go, we'll be back soon enough
-        Static bRunningActivity As Boolean = False
+        Dim bRunningActivity As Boolean = False
         SyncLock m_bSendingActivityLockObject
             bRunningActivity = m_bRunningActivity
             m_bRunningActivity = True
@@ -801,7 +802,7 @@ Public Class cLightReader
         Dim sUri As String = BuildBaseURL()
         Dim baPostData = System.Text.Encoding.ASCII.GetBytes(postData)
         If OriginalHttpPost(sUri, baPostData, sErr, -1) Then
-            SetTableVersion("last_user_number", iLastEmployeeNumber, m_readerDBConnection, Nothing)
+            If args.bSendEnroll Then SetTableVersion("last_user_number", iLastEmployeeNumber, m_readerDBConnection, Nothing)
             RaiseEvent ActivitiesSent(Me, args.NumActivities)
         End If
 
@@ -1729,7 +1730,7 @@ Public Class cLightReader
                 htUpdateCommands.Remove(sTable)
             End If
 
-            htUpdateCommands.Add(sTable, command)
+            command = BuildUpdateCommandUsingDbSchema(sTable, conn)
             command.Prepare()
             htUpdateCommands(sTable) = command
         End If
