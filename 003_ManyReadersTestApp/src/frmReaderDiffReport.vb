@@ -83,7 +83,7 @@ Public Class frmReaderDiffReport
         MyBase.OnLoad(e)
         ' The report is built off the UI thread so the form can paint and show progress. Every
         ' control update from BuildReport must go through SetStatus or ApplyReportText.
-        Task.Run(AddressOf BuildReport)
+        Task.Run(AddressOf BuildReport).ContinueWith(Sub(t) SetStatus("Report failed: " & t.Exception.GetBaseException().Message), TaskContinuationOptions.OnlyOnFaulted)
     End Sub
 
     Private Sub BuildReport()
@@ -532,6 +532,8 @@ Public Class frmReaderDiffReport
     End Sub
 
     Private Sub SetStatus(sMsg As String)
+        ' A closed form has no handle left, and its controls are not touched from this thread.
+        If Not IsHandleCreated Then Return
         If InvokeRequired Then
             ' BeginInvoke queues the update and returns at once, so the background pass does not
             ' wait for the UI thread.
@@ -542,6 +544,7 @@ Public Class frmReaderDiffReport
     End Sub
 
     Private Sub ApplyReportText(sText As String)
+        If Not IsHandleCreated Then Return
         If InvokeRequired Then
             ' The text is set and highlighted in a single UI-thread call because highlighting
             ' reads rtbReport.Lines.
@@ -634,6 +637,9 @@ Public Class frmReaderDiffReport
 #Region "Highlighting"
 
     Private Sub ApplyHighlighting()
+        ' One bold font for every header line, released with the text box.
+        Dim fntBold As New Font(rtbReport.Font, FontStyle.Bold)
+        AddHandler rtbReport.Disposed, Sub() fntBold.Dispose()
         rtbReport.SuspendLayout()
         Try
             Dim lines = rtbReport.Lines
@@ -645,7 +651,7 @@ Public Class frmReaderDiffReport
                 If charIdx < 0 Then Continue For
 
                 ' Rows/tables with at least one mismatch
-                If ln.TrimEnd().EndsWith(" *") Then
+                If Not ln.StartsWith(" ") AndAlso ln.Contains(" * ") Then
                     rtbReport.Select(charIdx, ln.Length)
                     rtbReport.SelectionBackColor = Color.FromArgb(255, 200, 200)
                     ' Table header
@@ -663,8 +669,7 @@ Public Class frmReaderDiffReport
                     ' Section headers / separators
                 ElseIf ln.StartsWith("===") OrElse ln.StartsWith("---") Then
                     rtbReport.Select(charIdx, ln.Length)
-                    ' A new bold font is created for each header line, based on the report font.
-                    rtbReport.SelectionFont = New Font(rtbReport.Font, FontStyle.Bold)
+                    rtbReport.SelectionFont = fntBold
                 End If
             Next
         Finally
