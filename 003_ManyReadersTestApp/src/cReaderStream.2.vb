@@ -98,7 +98,7 @@ Public Class cReaderStream
 
     Private m_tWatchdogCheckerTimer As Threading.Timer = Nothing
     ''' <summary>
-    ''' Only received data and a watchdog restart refresh this; opening a connection does not.
+    ''' Only received data and a watchdog start or restart refresh this; opening a connection does not.
     ''' </summary>
     Private m_dtLastUpdate As Date = Now
     Private dtLastUpdateLock As New Object
@@ -166,6 +166,11 @@ Public Class cReaderStream
                     ' replaced.
                     CreateReaderStreamThread()
                     Me.StartReaderStream()
+
+                    ' Reset the time so a new connection is not judged stale at once.
+                    SyncLock dtLastUpdateLock
+                        m_dtLastUpdate = Now
+                    End SyncLock
                 End If
             Catch ex As Exception
             Finally
@@ -431,6 +436,7 @@ Public Class cReaderStream
             bHeartBeat = Encoding.ASCII.GetBytes(sData)
             nStream.Write(bHeartBeat, 0, bHeartBeat.Length)
         Catch ex As Exception
+            If Not oClient Is Nothing Then oClient.Close()
             oClient = Nothing
         End Try
 
