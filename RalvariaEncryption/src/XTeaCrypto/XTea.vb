@@ -39,9 +39,9 @@ Public Class XTea
 
         End If
 
-        Dim data_10bit_lst As New System.Collections.ArrayList(Data.Length)
+        Dim dataBytes As New System.Collections.ArrayList(Data.Length)
 
-        data_10bit_lst.AddRange(System.Text.Encoding.GetEncoding(28591).GetBytes(Data))
+        dataBytes.AddRange(System.Text.Encoding.GetEncoding(28591).GetBytes(Data))
 
         Dim retStr As String = String.Empty
         Dim tmp_bytes(1) As UInt32
@@ -50,14 +50,14 @@ Public Class XTea
 
         For current_index As Integer = 0 To Data.Length - 1 Step 8
 
-            For a2 As Integer = 0 To 3
-                byte_buffer(a2) = CByte(data_10bit_lst(current_index + a2))
+            For i As Integer = 0 To 3
+                byte_buffer(i) = CByte(dataBytes(current_index + i))
             Next
 
             tmp_bytes(0) = BitConverter.ToUInt32(byte_buffer, 0)
 
-            For a3 As Integer = 0 To 3
-                byte_buffer(a3) = CByte(data_10bit_lst(current_index + 4 + a3))
+            For i As Integer = 0 To 3
+                byte_buffer(i) = CByte(dataBytes(current_index + 4 + i))
             Next
 
             tmp_bytes(1) = BitConverter.ToUInt32(byte_buffer, 0)
@@ -86,7 +86,7 @@ Public Class XTea
 
         Dim counter As Integer = 0
         Dim tmp_bytes(1) As UInt32
-        Dim tmp_9(Data.Length - 1) As Byte
+        Dim decodedBytes(Data.Length - 1) As Byte
 
         For ind As Integer = 0 To Data.Length - 1 Step 16
 
@@ -101,12 +101,12 @@ Public Class XTea
 
             xtea_decode(tmp_bytes, decodingKey)
 
-            For index_2 As Integer = 0 To 1
+            For index As Integer = 0 To 1
 
-                output_tmp = BitConverter.GetBytes(tmp_bytes(index_2))
+                output_tmp = BitConverter.GetBytes(tmp_bytes(index))
 
-                For index_3 As Integer = 0 To 3
-                    tmp_9(counter) = output_tmp(index_3)
+                For byteIndex As Integer = 0 To 3
+                    decodedBytes(counter) = output_tmp(byteIndex)
                     counter += 1
                 Next
 
@@ -114,7 +114,7 @@ Public Class XTea
 
         Next
 
-        Dim tmpStr As String = System.Text.Encoding.UTF8.GetString(tmp_9, 0, Data.Length)
+        Dim tmpStr As String = System.Text.Encoding.UTF8.GetString(decodedBytes, 0, Data.Length)
         Dim tmpChars() As Char
         Dim intI As Integer
 
@@ -140,8 +140,8 @@ Public Class XTea
         Dim retKey(3) As UInt32
         Dim keyCounter As Integer = 0
 
-        For a1 As Integer = 0 To key.Length - 1 Step 4
-            retKey(keyCounter) = ConvertStringToUint(key.Substring(a1, 4))
+        For i As Integer = 0 To key.Length - 1 Step 4
+            retKey(keyCounter) = ConvertStringToUint(key.Substring(i, 4))
             keyCounter += 1
         Next
 
@@ -161,8 +161,8 @@ Public Class XTea
         Dim retKey(3) As UInt32
         Dim keyCounter As Integer = 0
 
-        For a1 As Integer = 0 To key.Length - 1 Step 8
-            retKey(keyCounter) = ConvertHexStringToUint(key.Substring(a1, 8))
+        For i As Integer = 0 To key.Length - 1 Step 8
+            retKey(keyCounter) = ConvertHexStringToUint(key.Substring(i, 8))
             keyCounter += 1
         Next
 
@@ -177,15 +177,15 @@ Public Class XTea
 
         Dim y, z, sum As UInt64
         Dim delta As UInt64 = &H9E3779B9UL
-        Dim nums As UInt64 = 32
+        Dim rounds As UInt64 = 32
 
         y = v(0)
         z = v(1)
         sum = 0
 
-        While nums > 0
+        While rounds > 0
 
-            nums = nums - 1
+            rounds = rounds - 1
             y = y + ((((z << 4) Xor (z >> 5)) + z) Xor (sum + k(sum And 3)))
 
             y = y Mod &H100000000L ' 2^32
@@ -207,16 +207,16 @@ Public Class XTea
     Public Sub xtea_decode(ByVal v() As UInt32, ByVal k() As UInt32)
 
         Dim delta As UInt64 = &H9E3779B9UL
-        Dim nums As UInt64 = 32
+        Dim rounds As UInt64 = 32
 
         Dim y As Int64 = v(0)
         Dim z As Int64 = v(1)
         Dim sum As Int64 = 0
 
-        sum = delta * nums
+        sum = delta * rounds
 
-        While nums > 0
-            nums = nums - 1
+        While rounds > 0
+            rounds = rounds - 1
             z = z - ((((y << 4) Xor (y >> 5)) + y) Xor (sum + k((sum >> 11) And 3)))
             z = z And &H80000000FFFFFFFFL
             If z < 0 Then
@@ -253,8 +253,8 @@ Public Class XTea
         Dim tmp_char(4) As Char
 
         tmp_char = input.ToCharArray()
-        For a1 As Integer = 0 To 3
-            Data(a1) = Convert.ToByte(tmp_char(a1))
+        For i As Integer = 0 To 3
+            Data(i) = Convert.ToByte(tmp_char(i))
         Next
 
 
@@ -266,17 +266,15 @@ Public Class XTea
     <CLSCompliant(False)> _
     Public Shared Function ConvertUintToString(ByVal input As UInt32) As String
 
-        Dim retVal As String
         Dim Data(4) As Byte
         Dim BufferStr As New System.Text.StringBuilder
 
         Data = BitConverter.GetBytes(input)
-        For a1 As Integer = 0 To 3
-            BufferStr.Append(Convert.ToChar(Data(a1)))
+        For i As Integer = 0 To 3
+            BufferStr.Append(Convert.ToChar(Data(i)))
         Next
 
-        retVal = BufferStr.ToString
-        Return retVal
+        Return BufferStr.ToString
 
     End Function
 
@@ -288,13 +286,13 @@ Public Class XTea
         Dim retVal As String = ""
 
         Data = BitConverter.GetBytes(input)
-        For a1 As Integer = 0 To 3
+        For i As Integer = 0 To 3
 
-            If Data(a1) < &H10 Then
+            If Data(i) < &H10 Then
                 retVal &= "0"
             End If
 
-            retVal &= Hex(Data(a1))
+            retVal &= Hex(Data(i))
 
         Next
 
@@ -313,10 +311,10 @@ Public Class XTea
             Throw New ArgumentException("Input hexadecimal number must be 8 in length.")
         End If
 
-        For a1 As Integer = 0 To 7 Step 2
+        For i As Integer = 0 To 7 Step 2
 
-            tmp_Data = input.Substring(a1, 2)
-            Data(a1 \ 2) = Convert.ToByte(tmp_Data, 16)
+            tmp_Data = input.Substring(i, 2)
+            Data(i \ 2) = Convert.ToByte(tmp_Data, 16)
 
         Next
 
