@@ -12,78 +12,78 @@ Public Class clsSHA1
 
 
     Public Sub New()
-        m_lOnBits(0) = CLng(1)
-        m_lOnBits(1) = CLng(3)
-        m_lOnBits(2) = CLng(7)
-        m_lOnBits(3) = CLng(15)
-        m_lOnBits(4) = CLng(31)
-        m_lOnBits(5) = CLng(63)
-        m_lOnBits(6) = CLng(127)
-        m_lOnBits(7) = CLng(255)
-        m_lOnBits(8) = CLng(511)
-        m_lOnBits(9) = CLng(1023)
-        m_lOnBits(10) = CLng(2047)
-        m_lOnBits(11) = CLng(4095)
-        m_lOnBits(12) = CLng(8191)
-        m_lOnBits(13) = CLng(16383)
-        m_lOnBits(14) = CLng(32767)
-        m_lOnBits(15) = CLng(65535)
-        m_lOnBits(16) = CLng(131071)
-        m_lOnBits(17) = CLng(262143)
-        m_lOnBits(18) = CLng(524287)
-        m_lOnBits(19) = CLng(1048575)
-        m_lOnBits(20) = CLng(2097151)
-        m_lOnBits(21) = CLng(4194303)
-        m_lOnBits(22) = CLng(8388607)
-        m_lOnBits(23) = CLng(16777215)
-        m_lOnBits(24) = CLng(33554431)
-        m_lOnBits(25) = CLng(67108863)
-        m_lOnBits(26) = CLng(134217727)
-        m_lOnBits(27) = CLng(268435455)
-        m_lOnBits(28) = CLng(536870911)
-        m_lOnBits(29) = CLng(1073741823)
-        m_lOnBits(30) = CLng(2147483647)
-        m_l2Power(0) = CLng(1)
-        m_l2Power(1) = CLng(2)
-        m_l2Power(2) = CLng(4)
-        m_l2Power(3) = CLng(8)
-        m_l2Power(4) = CLng(16)
-        m_l2Power(5) = CLng(32)
-        m_l2Power(6) = CLng(64)
-        m_l2Power(7) = CLng(128)
-        m_l2Power(8) = CLng(256)
-        m_l2Power(9) = CLng(512)
-        m_l2Power(10) = CLng(1024)
-        m_l2Power(11) = CLng(2048)
-        m_l2Power(12) = CLng(4096)
-        m_l2Power(13) = CLng(8192)
-        m_l2Power(14) = CLng(16384)
-        m_l2Power(15) = CLng(32768)
-        m_l2Power(16) = CLng(65536)
-        m_l2Power(17) = CLng(131072)
-        m_l2Power(18) = CLng(262144)
-        m_l2Power(19) = CLng(524288)
-        m_l2Power(20) = CLng(1048576)
-        m_l2Power(21) = CLng(2097152)
-        m_l2Power(22) = CLng(4194304)
-        m_l2Power(23) = CLng(8388608)
-        m_l2Power(24) = CLng(16777216)
-        m_l2Power(25) = CLng(33554432)
-        m_l2Power(26) = CLng(67108864)
-        m_l2Power(27) = CLng(134217728)
-        m_l2Power(28) = CLng(268435456)
-        m_l2Power(29) = CLng(536870912)
-        m_l2Power(30) = CLng(1073741824)
+        m_lOnBits(0) = 1
+        m_lOnBits(1) = 3
+        m_lOnBits(2) = 7
+        m_lOnBits(3) = 15
+        m_lOnBits(4) = 31
+        m_lOnBits(5) = 63
+        m_lOnBits(6) = 127
+        m_lOnBits(7) = 255
+        m_lOnBits(8) = 511
+        m_lOnBits(9) = 1023
+        m_lOnBits(10) = 2047
+        m_lOnBits(11) = 4095
+        m_lOnBits(12) = 8191
+        m_lOnBits(13) = 16383
+        m_lOnBits(14) = 32767
+        m_lOnBits(15) = 65535
+        m_lOnBits(16) = 131071
+        m_lOnBits(17) = 262143
+        m_lOnBits(18) = 524287
+        m_lOnBits(19) = 1048575
+        m_lOnBits(20) = 2097151
+        m_lOnBits(21) = 4194303
+        m_lOnBits(22) = 8388607
+        m_lOnBits(23) = 16777215
+        m_lOnBits(24) = 33554431
+        m_lOnBits(25) = 67108863
+        m_lOnBits(26) = 134217727
+        m_lOnBits(27) = 268435455
+        m_lOnBits(28) = 536870911
+        m_lOnBits(29) = 1073741823
+        m_lOnBits(30) = 2147483647
+        m_l2Power(0) = 1
+        m_l2Power(1) = 2
+        m_l2Power(2) = 4
+        m_l2Power(3) = 8
+        m_l2Power(4) = 16
+        m_l2Power(5) = 32
+        m_l2Power(6) = 64
+        m_l2Power(7) = 128
+        m_l2Power(8) = 256
+        m_l2Power(9) = 512
+        m_l2Power(10) = 1024
+        m_l2Power(11) = 2048
+        m_l2Power(12) = 4096
+        m_l2Power(13) = 8192
+        m_l2Power(14) = 16384
+        m_l2Power(15) = 32768
+        m_l2Power(16) = 65536
+        m_l2Power(17) = 131072
+        m_l2Power(18) = 262144
+        m_l2Power(19) = 524288
+        m_l2Power(20) = 1048576
+        m_l2Power(21) = 2097152
+        m_l2Power(22) = 4194304
+        m_l2Power(23) = 8388608
+        m_l2Power(24) = 16777216
+        m_l2Power(25) = 33554432
+        m_l2Power(26) = 67108864
+        m_l2Power(27) = 134217728
+        m_l2Power(28) = 268435456
+        m_l2Power(29) = 536870912
+        m_l2Power(30) = 1073741824
     End Sub
     Private Function LShift(ByVal lValue As Long, ByVal iShiftBits As Integer) As Long
         If iShiftBits = 0 Then
             LShift = lValue
             Return LShift
         ElseIf iShiftBits = 31 Then
-            If lValue And CLng(1) Then
+            If lValue And 1 Then
                 LShift = CLng(&H80000000)
             Else
-                LShift = CLng(0)
+                LShift = 0
             End If
             Return LShift
         ElseIf iShiftBits < 0 Or iShiftBits > 31 Then
@@ -104,9 +104,9 @@ Public Class clsSHA1
             Return RShift
         ElseIf iShiftBits = 31 Then
             If lValue And CLng(&H80000000) Then
-                RShift = CLng(1)
+                RShift = 1
             Else
-                RShift = CLng(0)
+                RShift = 0
             End If
             Return RShift
         ElseIf iShiftBits < 0 Or iShiftBits > 31 Then
