@@ -92,8 +92,8 @@ Public Module DeviceManagement
             Catch ex As Exception
             End Try
 
-            Dim lowLevelINfo As String = cpuInfo & mbInfo & vInfo
-            g_DeviceId = GenerateHash("_RALVARIA_" & lowLevelINfo).ToUpper.Replace("=", "").Replace("+", "").Replace(",", "").Replace("_", "").Replace("/", "").Replace("\", "")
+            Dim lowLevelInfo As String = cpuInfo & mbInfo & vInfo
+            g_DeviceId = GenerateHash("_RALVARIA_" & lowLevelInfo).ToUpper.Replace("=", "").Replace("+", "").Replace(",", "").Replace("_", "").Replace("/", "").Replace("\", "")
             bGenerated = True
         End If
 

@@ -37,8 +37,8 @@ Public Module modX509Cert
 
     Function CreateSelfSignedCertificate(ByVal subjectName As String, ByVal sHASHVersion As String, ByVal iNumBits As Integer) As X509Certificate2
 
-        Dim Cert As CX500DistinguishedName = New CX500DistinguishedName()
-        Cert.Encode("CN=" + subjectName, X500NameFlags.XCN_CERT_NAME_STR_NONE)
+        Dim DistinguishedName As CX500DistinguishedName = New CX500DistinguishedName()
+        DistinguishedName.Encode("CN=" + subjectName, X500NameFlags.XCN_CERT_NAME_STR_NONE)
 
         Dim privateKey As IX509PrivateKey = CType(Activator.CreateInstance(Type.GetTypeFromProgID("X509Enrollment.CX509PrivateKey")), IX509PrivateKey)
         privateKey.ProviderName = "Microsoft Strong Cryptographic Provider"
@@ -63,8 +63,8 @@ Public Module modX509Cert
 
         Dim CertReq As CX509CertificateRequestCertificate = New CX509CertificateRequestCertificate()
         CertReq.InitializeFromPrivateKey(X509CertificateEnrollmentContext.ContextMachine, privateKey, "")
-        CertReq.Subject = Cert
-        CertReq.Issuer = Cert ' the issuer and the subject are the same
+        CertReq.Subject = DistinguishedName
+        CertReq.Issuer = DistinguishedName ' the issuer and the subject are the same
         CertReq.NotBefore = DateTime.Now
         CertReq.NotAfter = DateTime.Now.AddYears(100) ' 100 years life
         CertReq.X509Extensions.Add(CType(EKUExt, CX509Extension)) ' add the EKU
@@ -78,8 +78,8 @@ Public Module modX509Cert
         Dim csr As String = Enroll.CreateRequest(EncodingType.XCN_CRYPT_STRING_BASE64) ' Output the request
         Enroll.InstallResponse(InstallResponseRestrictionFlags.AllowUntrustedCertificate, csr, EncodingType.XCN_CRYPT_STRING_BASE64, "") ' Install the certificate
 
-        Dim sStream As String = Enroll.CreatePFX("", PFXExportOptions.PFXExportChainWithRoot, EncodingType.XCN_CRYPT_STRING_BASE64)
-        Return New X509Certificate2(Convert.FromBase64String(sStream), "", X509KeyStorageFlags.Exportable)
+        Dim sPfx As String = Enroll.CreatePFX("", PFXExportOptions.PFXExportChainWithRoot, EncodingType.XCN_CRYPT_STRING_BASE64)
+        Return New X509Certificate2(Convert.FromBase64String(sPfx), "", X509KeyStorageFlags.Exportable)
 
     End Function
 
