@@ -1,5 +1,5 @@
 ' Stand-in for the access-control server, for local testing only.
-' It answers what 003_ManyReadersTestApp asks of its server, from the CSVs of its data folder,
+' It answers what ManyReadersTestApp asks of its server, from the CSVs of its data folder,
 ' and listens on 127.0.0.1 only.
 Imports System.Security.Cryptography.X509Certificates
 
