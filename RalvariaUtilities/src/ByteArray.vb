@@ -18,14 +18,14 @@ Public Class ByteArray
     Public ReadOnly SizeBuf As Int32
 
     ''' <summary>
-    ''' If iUBound is 0, the buffer is sized from ba. Otherwise SizeBuf is iUBound, and Fill
+    ''' If iLength is 0, the buffer is sized from ba. Otherwise SizeBuf is iLength, and Fill
     ''' copies that many bytes from iStart.
     ''' </summary>
-    Public Sub New(ba As Byte(), Optional iStart As Int32 = 0, Optional iUBound As Int32 = 0, Optional oEndian As ENDIAN = ENDIAN.LITTLE)
-        If iUBound = 0 Then
+    Public Sub New(ba As Byte(), Optional iStart As Int32 = 0, Optional iLength As Int32 = 0, Optional oEndian As ENDIAN = ENDIAN.LITTLE)
+        If iLength = 0 Then
             SizeBuf = ba.Length
         Else
-            SizeBuf = iUBound
+            SizeBuf = iLength
         End If
         ReDim Buf(SizeBuf - 1)
 

@@ -117,7 +117,7 @@ Public Class cCHUID
                 End If
 
                 ' Skipping empty elements also keeps the ByteArray constructors below off
-                ' their iUBound 0 path.
+                ' their iLength 0 path.
                 If (oTLV.Length = 0) Then
                     Continue Do
                 End If

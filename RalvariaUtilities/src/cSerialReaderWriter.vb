@@ -404,12 +404,12 @@ Public MustInherit Class cSerialReaderWriter
         End If
     End Sub
 
-    Public Function Open(ByRef sErr As String, iBaudRate As Integer, sPortName As String, utcParity As Parity, utcStopBits As StopBits, iDataBits As Integer) As Boolean
+    Public Function Open(ByRef sErr As String, iBaudRate As Integer, sPortName As String, eParity As Parity, eStopBits As StopBits, iDataBits As Integer) As Boolean
         m_serialPort.BaudRate = iBaudRate
         m_serialPort.PortName = sPortName
         m_serialPort.DataBits = iDataBits
-        m_serialPort.Parity = utcParity
-        m_serialPort.StopBits = utcStopBits
+        m_serialPort.Parity = eParity
+        m_serialPort.StopBits = eStopBits
         Return Open(sErr)
     End Function
 

@@ -157,11 +157,11 @@ Public Module modGeneral
 			Return bf.Deserialize(ms)
 		End If
 	End Function
-	Public Function SerializeDatatoB64(ByVal m_data As Object) As String
+	Public Function SerializeDatatoB64(ByVal oData As Object) As String
 		Dim bf As New BinaryFormatter
 		Dim ms As New MemoryStream
 
-		bf.Serialize(ms, m_data)
+		bf.Serialize(ms, oData)
 
 		Return Convert.ToBase64String(ms.ToArray)
 	End Function
@@ -176,8 +176,8 @@ L0:
 		On Error GoTo 0
 	End Function
 
-	Public Function NullToInt(ByVal vArg As Object, Optional ByVal bDefault As Integer = INVALID_ID) As Integer
-		Return NullToInteger(vArg, bDefault)
+	Public Function NullToInt(ByVal vArg As Object, Optional ByVal iDefault As Integer = INVALID_ID) As Integer
+		Return NullToInteger(vArg, iDefault)
 	End Function
 
 	Public Function NullToString(ByVal vArg As Object, Optional ByVal sDefault As String = "") As String

@@ -33,8 +33,8 @@ Public Class LogEntry
         updated_at = New DateTime(System.DateTime.UtcNow.Ticks, DateTimeKind.Unspecified)
     End Sub
 
-    Public Shared Function GetLogTypeName(ByVal i_s As LOG_TYPE) As String
-        Select Case i_s
+    Public Shared Function GetLogTypeName(ByVal iType As LOG_TYPE) As String
+        Select Case iType
             Case LOG_TYPE.NONE
                 Return "None"
             Case LOG_TYPE.ERROR
@@ -53,8 +53,8 @@ Public Class LogEntry
         End Select
     End Function
 
-    Public Shared Function GetLogSourceName(ByVal i_s As LOG_SOURCE) As String
-        Select Case i_s
+    Public Shared Function GetLogSourceName(ByVal iSource As LOG_SOURCE) As String
+        Select Case iSource
             Case LOG_SOURCE.DESKTOP_APPLICATION
                 Return "Application"
             Case LOG_SOURCE.SERVICE
@@ -125,7 +125,7 @@ Public Class LogQueueHandler
         LogProcessedHandler = lp
     End Sub
 
-    Private Shared Sub ProcessNextLogQueueIfPossible(oret As Object)
+    Private Shared Sub ProcessNextLogQueueIfPossible(state As Object)
         'timer não pode ser reentrante
         SyncLock tmr_logQueue
             ' Timer callbacks run on pool threads every 100 ms and can overlap when a batch takes
@@ -276,7 +276,7 @@ Public Class LogQueueHandler
 
         Catch ex As Exception
             'if there is an error, log it to file!
-            AddToFileLog("Error adding to log file:" & ex.Message.ToString & vbCrLf & LogEntry.GetLogSourceName(le.iSource) & " " & LogEntry.GetLogTypeName(le.iType) & vbCrLf & le.sMsg)
+            AddToFileLog("Error adding to log file:" & ex.Message & vbCrLf & LogEntry.GetLogSourceName(le.iSource) & " " & LogEntry.GetLogTypeName(le.iType) & vbCrLf & le.sMsg)
             bGood = False
         End Try
 
