@@ -114,8 +114,7 @@ Public Class cDb
             Try
                 conn.Open()
             Catch ex As Exception
-                Dim sTxt As String = "Error openning db connection: " & vbCrLf & ex.Message
-                sErr = sTxt
+                sErr = "Error openning db connection: " & vbCrLf & ex.Message
                 bSucess = False
             Finally
                 If conn.State = ConnectionState.Open Then conn.Close()
@@ -1327,7 +1326,7 @@ Public Class cDb
                 cmd.Transaction = trans
             End If
             result = cmd.ExecuteScalar()
-            bFoundData = CType(result IsNot Nothing AndAlso result = 1, Boolean)
+            bFoundData = result IsNot Nothing AndAlso result = 1
         Catch ex As Exception
             sErr = "Error looking for DB record: " & GetExceptionText(ex, 5) & "   " & vbCrLf & sSQL
             DatabaseLogger.AddToDatabaseLog("DoRecordsExist: " & sErr, LOG_TYPE.ERROR, LOG_SOURCE.DATABASE)
@@ -1779,9 +1778,8 @@ Public Class cDb
                 CreateTableIfNecessary(sTable, sTableCreateStaztementSQLite, iTableVersionForSQL, sErr, connSQLiteLookup, Nothing, Nothing, Nothing)
 
                 Dim iDbVer As Integer = GetExtendedPropertyDBVersion(sTable, conn, trans)
-                Dim iTableVerForSQL As Integer = iTableVersionForSQL
 
-                If iDbVer <> iTableVerForSQL Then
+                If iDbVer <> iTableVersionForSQL Then
 
                     'does the table exist already?
                     Dim dRows As DataRowCollection = GetDataRowsBySQL(String.Format("SELECT * FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = N'{0}'", sTable), conn, trans, sErr)
@@ -1806,7 +1804,7 @@ Public Class cDb
 
                     'set the DB Version properties as appropriate.
                     If bResult Then
-                        AddOrUpdateExtendedPropertyDBVersion(sTable, iTableVerForSQL, conn, trans)
+                        AddOrUpdateExtendedPropertyDBVersion(sTable, iTableVersionForSQL, conn, trans)
                     End If
                 End If
 
@@ -2427,11 +2425,10 @@ Public Class cDb
         If sSearchTerm = "" Then Return sWhere
 
         Dim searchtext As String() = Split(sSearchTerm, " ")
-        Dim fieldlist As List(Of String) = sFields
 
         For Each search As String In searchtext
             sWhere = sWhere & "("
-            For Each fld As String In fieldlist
+            For Each fld As String In sFields
                 If fld <> "id" OrElse Not bIgnoreID Then
                     If InStr(fld, ".") > 0 Then
                         sWhere = sWhere & fld.Trim() & " LIKE '%" & search.Replace("'", "''") & "%' OR "
@@ -2456,17 +2453,17 @@ Public Class cDb
 
     End Function
 
-    Public Shared Function SQL_DATE(dtNow As Date, g_iConnType As DB_TYPES) As String
+    Public Shared Function SQL_DATE(dtNow As Date, iConnType As DB_TYPES) As String
 
         SQL_DATE = ""
 
-        Select Case g_iConnType
+        Select Case iConnType
             Case DB_TYPES.SQLITE
                 SQL_DATE = String.Format("{0:yyyy-MM-dd HH:mm:ss.ffffff}", dtNow)
             Case DB_TYPES.SQLSERVER
                 SQL_DATE = String.Format("{0:yyyy-MM-ddTHH:mm:ss.fff}", dtNow)
             Case Else
-                Throw New Exception("Unsupported Database Type: " & GetDbConnNameType(g_iConnType))
+                Throw New Exception("Unsupported Database Type: " & GetDbConnNameType(iConnType))
         End Select
 
     End Function
