@@ -177,7 +177,7 @@ Public Class cFASCN
 
                 sWiegand += d2b(CInt(Me.CredentialNumber), 20)
 
-                sWiegand += d2b(CInt(sExpDate), LENGTH_FASCN_PACKED) 'Field 10. 25 bits.  Expiration date is YYYYMMDD
+                sWiegand += d2b(CInt(sExpDate), 25) 'Field 10. 25 bits.  Expiration date is YYYYMMDD
 
                 'other parity bits do not apply.
                 strLRCEven = CalculateEvenParity(sWiegand.Substring(0, 37))

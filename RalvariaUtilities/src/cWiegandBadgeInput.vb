@@ -739,10 +739,10 @@ Public Class cWiegandBadgeInput
             Dim finish = sIn.IndexOf("%", start)
             Dim dlen = finish - start
             Dim Digits = CInt(Val(sIn.Substring(start, dlen)))
-            Dim a = sIn.Substring(idx, finish - idx + 1)
+            Dim sToken = sIn.Substring(idx, finish - idx + 1)
             Dim n As String = lNumber.ToString("D" & Digits)
             n = modByteFunctions.Right(n, Digits)
-            SetNumberOfDigits = sIn.Replace(a, n)
+            SetNumberOfDigits = sIn.Replace(sToken, n)
         Catch ex As Exception
             SetNumberOfDigits = sIn
         End Try
@@ -930,7 +930,7 @@ Public Class cWiegandBadgeInput
                                                       ByRef aOutputStrings() As String)
 
         Dim nStrLen As Integer = FieldLen
-        Dim nStfLen As Integer = FieldLen + FieldStart
+        Dim nFieldEnd As Integer = FieldLen + FieldStart
 
         ' Short values are left-padded with zeros to FieldLen; after the reversal, index 0 holds
         ' the least significant bit. Callers throw earlier if the value is wider than FieldLen.
@@ -945,14 +945,14 @@ Public Class cWiegandBadgeInput
         ' FORWARD places the least significant bit at FieldStart and walks upward.
         If dir = WIEGAND_READ_DIRECTION.FORWARD Then
             Dim nStfIdx As Integer = 0
-            For strIdx = FieldStart To nStfLen - 1
+            For strIdx = FieldStart To nFieldEnd - 1
                 aOutputStrings(strIdx) = sStringInput(nStfIdx).ToString()
                 nStfIdx += 1
             Next
         Else
             Dim nStfIdx As Integer = 0
-            For strIdx = FieldStart To nStfLen - 1
-                aOutputStrings(FieldStart + nStfLen - strIdx - 1) = sStringInput(nStfIdx).ToString()
+            For strIdx = FieldStart To nFieldEnd - 1
+                aOutputStrings(FieldStart + nFieldEnd - strIdx - 1) = sStringInput(nStfIdx).ToString()
                 nStfIdx += 1
             Next
         End If

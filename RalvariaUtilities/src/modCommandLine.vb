@@ -33,9 +33,9 @@ Public Module modCommandLine
 
                 While Not sr.EndOfStream
                     Try
-                        Dim a As Integer = sr.Read()
-                        If Not a = 0 Then
-                            output &= Chr(a)
+                        Dim iChar As Integer = sr.Read()
+                        If Not iChar = 0 Then
+                            output &= Chr(iChar)
                         End If
                     Catch ex As Exception
                         output = ex.Message & vbCrLf & output

@@ -647,10 +647,10 @@ Public Module modWiegandFormats
                     NewWiegandFormat.Parity_Odd_Start = CInt(Mid(iParityOddStart, InStr(1, iParityOddStart, "=") + 1))
                 End If
 
-                Dim iParityOddEndCount As String = FindSubSection("Parity_Odd_End", SectionItems)
-                If Not String.IsNullOrEmpty(iParityOddEndCount) Then
+                Dim iParityOddEnd As String = FindSubSection("Parity_Odd_End", SectionItems)
+                If Not String.IsNullOrEmpty(iParityOddEnd) Then
                     nFormatParseLineCounter = nFormatParseLineCounter + 1
-                    NewWiegandFormat.Parity_Odd_End = CInt(Mid(iParityOddEndCount, InStr(1, iParityOddEndCount, "=") + 1))
+                    NewWiegandFormat.Parity_Odd_End = CInt(Mid(iParityOddEnd, InStr(1, iParityOddEnd, "=") + 1))
                 End If
 
                 If nFormatParseLineCounter = 2 Then
@@ -706,9 +706,9 @@ Public Module modWiegandFormats
 
         ' The path is built by plain concatenation, so GetApplicationExecutablePath must end with
         ' a path separator.
-        Dim myunwantedString As String = GetApplicationExecutablePath() & "Common\WF.INI"
+        Dim sWFIniPath As String = GetApplicationExecutablePath() & "Common\WF.INI"
         Dim errMsg As String = ""
-        Return GetFileContents(myunwantedString, errMsg)
+        Return GetFileContents(sWFIniPath, errMsg)
 
 
     End Function
@@ -843,7 +843,7 @@ Public Module modWiegandFormats
 
 
         Dim indx As Integer = FieldLen
-        Dim d As Integer = FieldLen + FieldStart
+        Dim iFieldEnd As Integer = FieldLen + FieldStart
         If sStringInput.Length < indx Then
             For i As Integer = 0 To indx - sStringInput.Length - 1
                 sStringInput = "0" & sStringInput
@@ -854,7 +854,7 @@ Public Module modWiegandFormats
         If dir = WIEGAND_READ_DIRECTION.LEFT_TO_RIGHT Then
 
             Dim m As Integer = 0
-            For i As Integer = FieldStart To d - 1
+            For i As Integer = FieldStart To iFieldEnd - 1
                 aOutputStrings(i) = CStr(sStringInput.Chars(m))
                 m = m + 1
             Next
@@ -862,8 +862,8 @@ Public Module modWiegandFormats
 
 
             Dim m As Integer = 0
-            For i As Integer = FieldStart To d - 1
-                aOutputStrings(FieldStart + d - 1 - i) = CStr(sStringInput.Chars(m))
+            For i As Integer = FieldStart To iFieldEnd - 1
+                aOutputStrings(FieldStart + iFieldEnd - 1 - i) = CStr(sStringInput.Chars(m))
                 m = m + 1
             Next
         End If
@@ -903,7 +903,7 @@ Public Module modWiegandFormats
         Dim sFacCodeBinary As String
         Dim sEvenParityBits As String
         Dim sOddParityBits As String
-        Dim s44BitRawCard As String
+        Dim sRaw36BitCardStream As String
 
         ' convert facility and badge values to binary
         sCardNumberBinary = d2b(iEmployeeBadgNo, 18)
@@ -915,11 +915,11 @@ Public Module modWiegandFormats
         sOddParityBits = GetParity(sCardNumberBinary, True)
 
         ' for 36-bit, there is a preceding sequence of '00110' as the leader for all cards
-        s44BitRawCard = "00110" & sEvenParityBits & sFacCodeBinary & sCardNumberBinary & sOddParityBits
+        sRaw36BitCardStream = "00110" & sEvenParityBits & sFacCodeBinary & sCardNumberBinary & sOddParityBits
 
         ' do NOT do any truncating or byte re-arranging here
 
-        Return s44BitRawCard
+        Return sRaw36BitCardStream
     End Function
 
     ''' <summary>
