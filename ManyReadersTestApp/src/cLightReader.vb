@@ -551,7 +551,7 @@ Public Class cLightReader
     End Sub
     Private Sub RunSendActivity(obj As Object)
         Try
-            FuzzDelay(TRANSACTION_SIZE)
+            FuzzDelay(500)
             SyncLock m_readerDBLockObject
                 SendAnActivity(obj)
             End SyncLock
@@ -723,7 +723,7 @@ Public Class cLightReader
                 Dim zone_start As Integer = -1
                 Dim zone_end As Integer = -1
                 Dim sBadgeNo As String = ""
-                Dim bDeniedAccess As Boolean = False
+                Dim bAllowAccess As Boolean = False
                 Dim sMessage As String = "ALLOW"
 
                 Dim sSQL As String = "select users.id as user_id, users.first_name, users.last_name, badges.id as badge_id, badges.badge_no as badge_no " & _
@@ -760,12 +760,12 @@ Public Class cLightReader
 
                 If args.bSendDeniedToo Then
                     'Determine if accespt - allow 80% through
-                    bDeniedAccess = GetRandom(1, 100) <= 80
+                    bAllowAccess = GetRandom(1, 100) <= 80
                 Else
-                    bDeniedAccess = True
+                    bAllowAccess = True
                 End If
 
-                If bDeniedAccess Then
+                If bAllowAccess Then
                     sMessage = ("ALLOW")
                 Else
                     sMessage = ("DENY")
@@ -961,7 +961,7 @@ Public Class cLightReader
                 Catch ex As Exception
                     sErr = "Error, Can't Read Sync File. " & ex.Message
                     RaiseEvent SynchronizationDone(Me, False, sErr)
-                    Sleep(TRANSACTION_SIZE)  ' I wish I knew not to do this. It works. Dont ask.
+                    Sleep(500)  ' I wish I knew not to do this. It works. Dont ask.
 
                     Return False
                 End Try
@@ -1554,7 +1554,7 @@ Public Class cLightReader
 
 
                             Else
-                                Dim iReaderID As Integer = -1
+                                Dim iUpdateResult As Integer = -1
                                 Dim lID As Integer = -1
                                 Try
                                     'Pull the record 
@@ -1586,8 +1586,8 @@ Public Class cLightReader
                                         iCount += 1
                                     Else
                                         'A Real Update
-                                        iReaderID = DoTableUpdate(sList, sItems, htHeaderValues, conn, trans)
-                                        If iReaderID >= 0 Then
+                                        iUpdateResult = DoTableUpdate(sList, sItems, htHeaderValues, conn, trans)
+                                        If iUpdateResult >= 0 Then
                                             iCount += 1
                                             If lstUpdated IsNot Nothing Then
                                                 lstUpdated.Add(lID)
@@ -1849,8 +1849,8 @@ Public Class cLightReader
     'Specifically dont care about Sent, Dirty or Created. 
     Private Sub AddAllHandheldColumnValues(ByRef parameters As SQLiteParameterCollection, ByVal items() As String, ByVal htHeaderIndex As Hashtable)
 
-        For vv As Integer = 0 To parameters.Count - 1
-            Dim p As SQLiteParameter = parameters(vv)
+        For i As Integer = 0 To parameters.Count - 1
+            Dim p As SQLiteParameter = parameters(i)
             Dim sItem As String = ""
 
             Dim sCleanName As String = p.ParameterName.Replace("@", "")
@@ -1873,7 +1873,7 @@ Public Class cLightReader
                         p.Value = CBool(sItem)
                     End If
                 Catch ex As Exception
-                    p.Value = CBool(False)
+                    p.Value = False
                 End Try
 
             ElseIf p.DbType = DbType.Int32 Or p.DbType = DbType.Int64 Then
@@ -1916,8 +1916,8 @@ Public Class cLightReader
             Dim htInsert2 As Hashtable = GetCreateUsersBadgesStatements() 'These tables I use in both sql and lite.
             Dim alIndexes2 As List(Of String) = GetCreateUsersBadgesIndexes()
 
-            For Each de As String In htInsert2.Keys
-                htInsert.Item(de) = htInsert2.Item(de)
+            For Each sKey As String In htInsert2.Keys
+                htInsert.Item(sKey) = htInsert2.Item(sKey)
             Next
 
             For Each sIndex In alIndexes2
@@ -2050,7 +2050,7 @@ Public Class cLightReader
 
 
 
-            Dim alNewHasButOldDoesnt As New List(Of String)
+            Dim alSelectColumns As New List(Of String)
             For Each ncol As System.Data.DataColumn In dtNewSchema.Columns
                 Dim bFound As Boolean = False
                 For Each ocol As System.Data.DataColumn In dtOldSchema.Columns
@@ -2060,7 +2060,7 @@ Public Class cLightReader
                     End If
                 Next
                 If bFound Then
-                    alNewHasButOldDoesnt.Add(ncol.ColumnName & ",")
+                    alSelectColumns.Add(ncol.ColumnName & ",")
                 End If
             Next
 
@@ -2075,18 +2075,18 @@ Public Class cLightReader
                 If clm.ColumnName = "id" And Not dtOldSchema.Columns.Contains("id") Then
                     'Allways skip column id if not in original table because ID must be deleted when copied
                 Else
-                    If Not alNewHasButOldDoesnt.Contains(clm.ColumnName & ",") Then
+                    If Not alSelectColumns.Contains(clm.ColumnName & ",") Then
                         If dicRenameList IsNot Nothing AndAlso dicRenameList.ContainsKey(clm.ColumnName) Then
-                            alNewHasButOldDoesnt.Insert(iCount, dicRenameList(clm.ColumnName) & " as " & clm.ColumnName & ",")
+                            alSelectColumns.Insert(iCount, dicRenameList(clm.ColumnName) & " as " & clm.ColumnName & ",")
                         Else
                             If clm.DataType Is GetType(Boolean) Then
-                                alNewHasButOldDoesnt.Insert(iCount, "0 as " & clm.ColumnName & ",")
+                                alSelectColumns.Insert(iCount, "0 as " & clm.ColumnName & ",")
                             ElseIf clm.DataType Is GetType(Short) OrElse clm.DataType Is GetType(Integer) OrElse clm.DataType Is GetType(Long) Then
-                                alNewHasButOldDoesnt.Insert(iCount, "-1 as " & clm.ColumnName & ",")
+                                alSelectColumns.Insert(iCount, "-1 as " & clm.ColumnName & ",")
                             ElseIf clm.DataType Is GetType(String) Then
-                                alNewHasButOldDoesnt.Insert(iCount, "'' as " & clm.ColumnName & ",")
+                                alSelectColumns.Insert(iCount, "'' as " & clm.ColumnName & ",")
                             Else
-                                alNewHasButOldDoesnt.Insert(iCount, "NULL as " & clm.ColumnName & ",")
+                                alSelectColumns.Insert(iCount, "NULL as " & clm.ColumnName & ",")
                             End If
                         End If
                     End If
@@ -2095,7 +2095,7 @@ Public Class cLightReader
                 End If
             Next
             Dim sSelectColumns As String = ""
-            For Each nHas In alNewHasButOldDoesnt
+            For Each nHas In alSelectColumns
                 sSelectColumns = sSelectColumns & nHas
             Next
             sSelectColumns = sSelectColumns.TrimEnd(","c)
