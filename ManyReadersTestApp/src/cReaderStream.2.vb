@@ -130,10 +130,10 @@ Public Class cReaderStream
         ' Static guard shared by every tick of this instance. Timer callbacks run on pool threads
         ' and can overlap, most of all during the 30 s wait below, and a tick that finds the flag
         ' set returns at once. The Finally clears it even when a restart throws.
-        Static bFirstTime As Boolean = False
-        If bFirstTime = False Then
+        Static bCheckRunning As Boolean = False
+        If bCheckRunning = False Then
             Try
-                bFirstTime = True
+                bCheckRunning = True
                 ' A stream counts as stale only after more than m_tsAliveTime (1 minute) with no
                 ' received data. With 10 s ticks, a silent stream is restarted about 60 to 70 s
                 ' after its last message.
@@ -174,7 +174,7 @@ Public Class cReaderStream
                 End If
             Catch ex As Exception
             Finally
-                bFirstTime = False
+                bCheckRunning = False
             End Try
         End If
 

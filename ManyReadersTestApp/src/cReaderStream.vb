@@ -119,10 +119,10 @@ Public Class cReaderStream
 
         ' Shared by every timer tick, so a tick that fires while an earlier one is still running
         ' returns at once instead of starting a second reconnect.
-        Static cs As Boolean = False
-        If cs Then Return
+        Static bCheckRunning As Boolean = False
+        If bCheckRunning Then Return
         Try
-            cs = True
+            bCheckRunning = True
             ' Nothing here is DateTime.MinValue and means no cooldown is running. After a forced
             ' stop, reconnects wait 30 seconds, which is three 10 second ticks.
             If m_dtReconnectCooldownStart <> Nothing Then
@@ -165,7 +165,7 @@ Public Class cReaderStream
             End If
         Catch ex As Exception
         Finally
-            cs = False
+            bCheckRunning = False
         End Try
     End Sub
 
@@ -316,21 +316,21 @@ Public Class cReaderStream
     End Sub
     Private Sub RunReaderStreamThread()
         Dim tok = m_cts.Token
-        Dim ts As TcpClient = Nothing
+        Dim oClient As TcpClient = Nothing
         Dim iWriteCount As Integer = 0
         While Not tok.IsCancellationRequested
 
             ' A missing client is retried on every pass, so a failed connect is tried again about
             ' every 500 ms.
-            If ts Is Nothing Then ts = StartNetworkStream()
-            If ts Is Nothing Then
+            If oClient Is Nothing Then oClient = StartNetworkStream()
+            If oClient Is Nothing Then
                 If m_bLiveStreamConnected Then
                     RaiseEvent ReaderStreamDisconnected()
                 End If
                 m_bLiveStreamConnected = False
             Else
                 Try
-                    Dim ns As NetworkStream = ts.GetStream()
+                    Dim ns As NetworkStream = oClient.GetStream()
 
                     ' Writing on every pass is what finds a dead socket: the write fails and the
                     ' general handler below reports the disconnect.
@@ -365,12 +365,12 @@ Public Class cReaderStream
                     End If
                 Catch ex As OperationCanceledException
                     m_bLiveStreamConnected = False
-                    If ts IsNot Nothing Then ts.Close()
-                    ts = Nothing
+                    If oClient IsNot Nothing Then oClient.Close()
+                    oClient = Nothing
                     Exit While
                 Catch ex As Exception
-                    If ts IsNot Nothing Then ts.Close()
-                    ts = Nothing
+                    If oClient IsNot Nothing Then oClient.Close()
+                    oClient = Nothing
                     If m_bLiveStreamConnected Then
                         RaiseEvent ReaderStreamDisconnected()
                     End If
@@ -385,9 +385,9 @@ Public Class cReaderStream
 
 
         End While
-        If ts IsNot Nothing Then
+        If oClient IsNot Nothing Then
             Try
-                ts.Close()
+                oClient.Close()
             Catch ex As Exception
 
             End Try
@@ -414,10 +414,10 @@ Public Class cReaderStream
             End If
 
             Dim stream As NetworkStream = client.GetStream()
-            Dim sSendHTTPREq As String = "GET reader_stream?guid=" & m_sDeviceID + " HTTP/1.0" & vbCr & Chr(10)
+            Dim sSendHTTPREq As String = "GET reader_stream?guid=" & m_sDeviceID + " HTTP/1.0" & vbCrLf
 
             ' This empty CRLF line ends the request headers.
-            sSendHTTPREq += vbCr & Chr(10)
+            sSendHTTPREq += vbCrLf
 
             Dim request As Byte() = Text.Encoding.ASCII.GetBytes(sSendHTTPREq)
             stream.Write(request, 0, request.Length)
