@@ -793,7 +793,7 @@ Public Class frmManyReadersTest
 
     Private Sub lsvReaders_KeyUp(sender As Object, e As KeyEventArgs) Handles lsvReaders.KeyUp
         ' 46 is Delete and 8 is Backspace.
-        If e.KeyValue = 46 OrElse e.KeyValue = 8 Then
+        If e.KeyValue = Keys.Delete OrElse e.KeyValue = Keys.Back Then
             Dim lstDelete As New List(Of String)
             For Each lvi As ListViewItem In lsvReaders.SelectedItems
                 lstDelete.Add(lvi.Text)

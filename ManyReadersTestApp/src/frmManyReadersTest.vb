@@ -164,8 +164,7 @@ Public Class frmManyReadersTest
 
     Private Sub UpgradeSettingsIfNeeded()
         Try
-            Dim bNeedUpgrade As Boolean = My.Settings.UpgradeRequired
-            If bNeedUpgrade Then
+            If My.Settings.UpgradeRequired Then
                 My.Settings.Upgrade()
                 My.Settings.UpgradeRequired = False
                 My.Settings.Save()
@@ -457,8 +456,7 @@ Public Class frmManyReadersTest
     End Sub
 
     Private Sub ReaderSetupRunHandler(sender As Object, bRet As Boolean, sMsg As String)
-        Dim bIsInvalid As Boolean = Not bRet
-        SetListViewInvalidCredential(CType(sender, cLightReader), bIsInvalid, sMsg)
+        SetListViewInvalidCredential(CType(sender, cLightReader), Not bRet, sMsg)
     End Sub
 
     Private Sub InvalidCredentialHandler(sender As Object)
@@ -494,22 +492,22 @@ Public Class frmManyReadersTest
                                                      Dim sText As String = ""
                                                      Select Case sTableName
                                                          Case "users"
-                                                             iGridCol = 4
+                                                             iGridCol = CL_SUBITEMS.USERS
                                                              sText = cl.GetTableCount("users")
                                                          Case "users_last_zone"
-                                                             iGridCol = 5
+                                                             iGridCol = CL_SUBITEMS.OCCUPANCY
                                                              sText = cl.GetZoneOccupancyCount()
                                                          Case "muster_activities"
-                                                             iGridCol = 6
+                                                             iGridCol = CL_SUBITEMS.MUSTER_ACTIVITIES
                                                              sText = cl.GetTableCount("muster_activities")
                                                          Case "zones"
-                                                             iGridCol = 7
+                                                             iGridCol = CL_SUBITEMS.ZONES
                                                              sText = cl.GetTableCount("zones")
                                                          Case "readers"
-                                                             iGridCol = 8
+                                                             iGridCol = CL_SUBITEMS.READERS
                                                              sText = cl.GetTableCount("readers")
                                                          Case "doors"
-                                                             iGridCol = 9
+                                                             iGridCol = CL_SUBITEMS.DOORS
                                                              sText = cl.GetTableCount("doors")
                                                      End Select
 
