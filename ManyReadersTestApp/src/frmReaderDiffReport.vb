@@ -7,7 +7,6 @@ Public Class frmReaderDiffReport
 
     Private ReadOnly _readers As List(Of cLightReader)
 
-    Private Delegate Sub Callback()
 
     ''' <summary>
     ''' The limit applies to each table/reader pair, not to the whole report.
@@ -99,7 +98,7 @@ Public Class frmReaderDiffReport
         ' -------------------------------------------------------------------
         sb.AppendLine("=== XPressEntry Reader Data Comparison Report ===")
         sb.AppendLine($"Generated : {DateTime.Now:yyyy-MM-dd HH:mm:ss}")
-        sb.AppendLine($"Readers   : {readers.Count.ToString}")
+        sb.AppendLine($"Readers   : {readers.Count}")
         sb.AppendLine(New String("="c, 80))
         sb.AppendLine()
 
@@ -306,11 +305,11 @@ Public Class frmReaderDiffReport
                     ' The baseline counts as a match. For example, with 3 readers and one
                     ' differing, the result reads "2/3  [name]".
                     Dim matchCount = readers.Count - mismatchNames.Count
-                    Dim idList = String.Join(", ", mismatchNames.Take(5))
+                    Dim nameList = String.Join(", ", mismatchNames.Take(5))
                     ' At most 5 names are printed. For example, 7 mismatches print 5 names
                     ' followed by "… +2 more".
-                    If mismatchNames.Count > 5 Then idList &= $" … +{mismatchNames.Count - 5} more"
-                    matchInfo = $"{matchCount}/{readers.Count}  [{idList}]"
+                    If mismatchNames.Count > 5 Then nameList &= $" … +{mismatchNames.Count - 5} more"
+                    matchInfo = $"{matchCount}/{readers.Count}  [{nameList}]"
                 Else
                     matchInfo = $"{readers.Count}/{readers.Count} ✓"
                 End If
@@ -452,31 +451,31 @@ Public Class frmReaderDiffReport
                             End If
                         Next
 
-                        For Each sID In baseRows.Keys.Union(otherRows.Keys).OrderBy(Function(x) x)
+                        For Each lID In baseRows.Keys.Union(otherRows.Keys).OrderBy(Function(x) x)
                             If diffCount >= MaxDiffRows Then
                                 sb.AppendLine($"  … (truncated at {MaxDiffRows} diffs)")
                                 Exit For
                             End If
-                            Dim inBase = baseRows.ContainsKey(sID)
-                            Dim inOther = otherRows.ContainsKey(sID)
+                            Dim inBase = baseRows.ContainsKey(lID)
+                            Dim inOther = otherRows.ContainsKey(lID)
                             ' All columns, including id, take part in the comparison. DBNull
                             ' becomes "\N" so that null stays distinct from an empty string.
-                            Dim bv = If(inBase, baseRows(sID).ItemArray.Select(Function(v) If(v Is DBNull.Value, "\N", v.ToString())).ToArray(), Nothing)
-                            Dim ov = If(inOther, otherRows(sID).ItemArray.Select(Function(v) If(v Is DBNull.Value, "\N", v.ToString())).ToArray(), Nothing)
+                            Dim bv = If(inBase, baseRows(lID).ItemArray.Select(Function(v) If(v Is DBNull.Value, "\N", v.ToString())).ToArray(), Nothing)
+                            Dim ov = If(inOther, otherRows(lID).ItemArray.Select(Function(v) If(v Is DBNull.Value, "\N", v.ToString())).ToArray(), Nothing)
 
                             If inBase AndAlso inOther Then
                                 If Not bv.SequenceEqual(ov) Then
-                                    sb.AppendLine($"  id={sID}  [CHANGED]")
+                                    sb.AppendLine($"  id={lID}  [CHANGED]")
                                     sb.AppendLine($"    Baseline   : {String.Join(" | ", bv)}")
                                     sb.AppendLine($"    {otherName}: {String.Join(" | ", ov)}")
                                     diffCount += 1
                                 End If
                             ElseIf inBase Then
-                                sb.AppendLine($"  id={sID}  [ONLY IN BASELINE]")
+                                sb.AppendLine($"  id={lID}  [ONLY IN BASELINE]")
                                 sb.AppendLine($"    {String.Join(" | ", bv)}")
                                 diffCount += 1
                             Else
-                                sb.AppendLine($"  id={sID}  [ONLY IN {otherName.ToUpper()}]")
+                                sb.AppendLine($"  id={lID}  [ONLY IN {otherName.ToUpper()}]")
                                 sb.AppendLine($"    {String.Join(" | ", ov)}")
                                 diffCount += 1
                             End If
@@ -537,7 +536,7 @@ Public Class frmReaderDiffReport
         If InvokeRequired Then
             ' BeginInvoke queues the update and returns at once, so the background pass does not
             ' wait for the UI thread.
-            BeginInvoke(New Callback(Sub() lblStatus.Text = sMsg))
+            BeginInvoke(New MethodInvoker(Sub() lblStatus.Text = sMsg))
         Else
             lblStatus.Text = sMsg
         End If
@@ -548,7 +547,7 @@ Public Class frmReaderDiffReport
         If InvokeRequired Then
             ' The text is set and highlighted in a single UI-thread call because highlighting
             ' reads rtbReport.Lines.
-            BeginInvoke(New Callback(Sub()
+            BeginInvoke(New MethodInvoker(Sub()
                                          rtbReport.Text = sText
                                          ApplyHighlighting()
                                      End Sub))
