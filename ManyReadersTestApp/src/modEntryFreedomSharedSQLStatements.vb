@@ -10,8 +10,7 @@ Module modEntryFreedomSharedSQLStatements
         ' build the rest of the statement. Hashtable does not keep insertion order, so the tables
         ' come back in no set order. SQLite does not enforce VARCHAR lengths, and INTEGER PRIMARY
         ' KEY aliases the rowid.
-        Dim _
-        result = New Hashtable From {
+        Dim result As New Hashtable From {
             {
                 "users",
                 "(id INTEGER PRIMARY KEY, first_name VARCHAR(30), mi VARCHAR(5), last_name VARCHAR(30) COLLATE NOCASE, " &
